@@ -343,7 +343,7 @@ Err_:
         End Get
     End Property
 
-    Public Property IsNETPlugin As Boolean
+    Public Property IsNETPlugin As Boolean Implements ISAFImportExportNET.IsNETPlugin
 
-    Public Property Mode As String
+    Public Property Mode As String Implements ISAFImportExportNET.Mode
 End Class

@@ -497,9 +497,9 @@ XFinish:
         End Get
     End Property
 
-    Public Property IsNETPlugin As Boolean Implements SAFPluginNET.ISAFPluginNET.IsNETPlugin
+    Public Property IsNETPlugin As Boolean Implements SAFPluginNET.ISAFImportExportNET.IsNETPlugin
 
-    Public Property Mode As String Implements SAFPluginNET.ISAFPluginNET.Mode
+    Public Property Mode As String Implements SAFPluginNET.ISAFImportExportNET.Mode
 
     Public Shared Sub ReadEArveldajaOption(pConnect As SAFTypeLibNET.ISAFConnect, ByRef outValue As String, ByRef outState As ContractStateEnum, ByRef outRegNo As String, ByRef outDate As String)
         Dim param() As String = {}

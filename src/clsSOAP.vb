@@ -78,7 +78,6 @@ Friend Class clsSOAP
         Dim oRequest As HttpWebRequest
         Dim oResponse As HttpWebResponse
         Dim xmlDoc As XmlDocument
-        Dim ex As Exception
         Dim st As Stream
         Dim sr As StreamReader
         SendRequest = False
@@ -93,7 +92,7 @@ Friend Class clsSOAP
             ' The request is parsed before anything is sent, so a malformed caller fragment fails
             ' here with the parser message and no traffic.
             xmlDoc.LoadXml(sXMLRequest)
-        Catch ex
+        Catch ex As Exception
             mResult = ex.Message
             Return False
         End Try
