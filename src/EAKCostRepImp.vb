@@ -150,8 +150,9 @@ Imports System.Xml
         SinceTS = Convert.ToString(mSAFConnect.GetUserOption(0, "E-Invoice", LastTSOptionName, "01-01-2016 00:00:00", False))
         Do
             ' The file name comes from the current time to the second, in the order day, month,
-            ' year, hour, minute, second.
-            ImpFullName = Vb6Format(Now(), "DDMMYYYYHHNNSS") & ".xml"
+            ' year, hour, minute, second, plus a random 0-99 suffix, so that batches fetched within
+            ' the same second usually get distinct names.
+            ImpFullName = Vb6Format(Now(), "DDMMYYYYHHNNSS") & "_" & Int(Rnd() * 100) & ".xml"
             ExpFullName = AbsolutePath & ImportPath & "\" & ImpFullName
             oEakCosts.Since = SinceTS
             If Not oEakCosts.ReceiveCostReports(InvoiceXML) Then
@@ -165,6 +166,7 @@ Imports System.Xml
                 If strNewTS Like "*-*-*" Then
                     strNewTS = Mid(strNewTS, 9, 2) & "-" & Mid(strNewTS, 6, 2) & "-" & Left(strNewTS, 4) & " " & Mid(strNewTS, 12, 8)
                     mSAFConnect.SetUserOption(0, "E-Invoice", LastTSOptionName, strNewTS, False)
+                    SinceTS = strNewTS
                 End If
                 LastDocument = oEakCosts.LastDocument
                 oEakCosts.Since = SinceTS

@@ -231,7 +231,7 @@ Public Class EAKRegExp
             EAKFileName = curType & "_" & Vb6Format(Now(), "DDMMYYYYHHNNSS") & ".xml"
             RegisterFileName = mAppDataFolder & ExportPath & "\" & EAKFileName
 
-            RegExpPlugin = New DefaultPlugin
+            RegExpPlugin = New SAFEInvoiceImpExpNET.DefaultPlugin
             SAFExpConv = RegExpPlugin.CreatePlugin("RegisterExp", gSAFLanguage)
             ParamsValue(SAFExpConv.Properties, "EAK") = True
             ParamsValue(SAFExpConv.Properties, "Operator") = tType
