@@ -278,7 +278,7 @@ Public Class EArveldajaInvExp
             If xmlString.Length = 0 Then
                 'Create plugin by yourself.
                 'This method is preferred, because it is possible to pass initialized proxy object to it
-                pluginFactory = New DefaultPlugin()
+                pluginFactory = New SAFEInvoiceImpExpNET.DefaultPlugin()
                 importerPlugin = pluginFactory.CreatePlugin("EInvoiceExp", UIStrings.gSAFLanguage)
                 ParamsValue(importerPlugin.Properties, "EAK") = True
                 ParamsValue(importerPlugin.Properties, "SBEProxy") = SBEProxy

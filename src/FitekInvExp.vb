@@ -310,7 +310,7 @@ Public Class FitekInvExp
             'Create Filename which to export
             '************************
             If XMLString.Length = 0 Then
-                lib_f = New DefaultPlugin
+                lib_f = New SAFEInvoiceImpExpNET.DefaultPlugin
                 hdr_f = lib_f.CreatePlugin("EInvoiceExp", gSAFLanguage)
 
                 ParamsValue(hdr_f.Properties, "EAK") = True
