@@ -19,6 +19,12 @@ Public Module Program
         If props.ContainsKey("lang") Then language = [Enum].Parse(GetType(SAFLanguageEnum), "elang" & props("lang"), True) : props.Remove("lang")
 
         Dim factory As ISAFPluginNET = New DefaultPlugin()
+        Using connect As New SAFHostConnect(db)
+            Return Run(factory, connect, words, props, language, callback)
+        End Using
+    End Function
+
+    Private Function Run(ByVal factory As ISAFPluginNET, ByVal connect As SAFHostConnect, ByVal words As List(Of String), ByVal props As Dictionary(Of String, String), ByVal language As SAFLanguageEnum, ByVal callback As ISAFCallback) As Integer
         If words.Count = 0 Then
             For Each info In factory.PluginTypes()
                 Console.WriteLine(info.ClassName & vbTab & info.PluginType.ToString() & vbTab & String.Join(",", info.SupportedSAFTypes))
@@ -33,22 +39,20 @@ Public Module Program
             Return 2
         End If
 
-        Using connect As New SAFHostConnect(db)
-            Dim safType As String = If(words.Count > 1, words(1), "")
-            plugin.Callback = callback
-            plugin.Properties.ParamsValue("SAFType") = safType
-            plugin.Properties.ParamsValue("SBEProxy") = New SAFSBEproxy()
-            plugin.Properties.ParamsValue("DefaultReportID") = 1
-            For Each kv In props
-                plugin.Properties.ParamsValue(kv.Key) = kv.Value
-            Next
-            If pluginInfo.PluginType = SAFPluginTypeEnum.eptoExportPlugin Then
-                Dim selection As Object = If(words.Count > 2, words(2).Split(","c), Nothing)
-                plugin.ExportData(connect.Parent.InitObject(safType, "", "", "", SAFRecordSetType.SAF_ro), selection, "")
-            Else
-                plugin.ImportData(connect, "")
-            End If
-        End Using
+        Dim safType As String = If(words.Count > 1, words(1), "")
+        plugin.Callback = callback
+        plugin.Properties.ParamsValue("SAFType") = safType
+        plugin.Properties.ParamsValue("SBEProxy") = New SAFSBEproxy()
+        plugin.Properties.ParamsValue("DefaultReportID") = 1
+        For Each kv In props
+            plugin.Properties.ParamsValue(kv.Key) = kv.Value
+        Next
+        If pluginInfo.PluginType = SAFPluginTypeEnum.eptoExportPlugin Then
+            Dim selection As Object = If(words.Count > 2, words(2).Split(","c), Nothing)
+            plugin.ExportData(connect.Parent.InitObject(safType, "", "", "", SAFRecordSetType.SAF_ro), selection, "")
+        Else
+            plugin.ImportData(connect, "")
+        End If
         Return 0
     End Function
 
