@@ -124,6 +124,19 @@ Namespace Mellaria.SAF.StandIn
             Documents(Dir)
         End Sub
 
+        ''' <summary>Keeps each invoice of an E_Invoice and each PDF under its invoice id; False when there is none.</summary>
+        Private Function KeepSent(ByVal Service As String, ByVal EInvoice As XElement, ByVal Pdfs As IEnumerable(Of XElement)) As Boolean
+            Dim invoices = If(EInvoice Is Nothing, New List(Of XElement), EInvoice.Elements("Invoice").ToList())
+            If invoices.Count = 0 Then Return False
+            For Each invoice In invoices
+                Keep(Folder(Service, "sale"), CStr(invoice.Attribute("invoiceId")), New XElement("E_Invoice", EInvoice.Element("Header"), invoice))
+            Next
+            For Each pdf In Pdfs
+                File.WriteAllBytes(Path.Combine(Folder(Service, "pdf"), Path.GetFileName(CStr(pdf.Attribute("invoiceId"))) & ".pdf"), Convert.FromBase64String(pdf.Value))
+            Next
+            Return True
+        End Function
+
         ''' <summary>One root holding the documents of the given files, with the first file's header.</summary>
         Private Shared Function Merge(ByVal Files As IEnumerable(Of String), ByVal DocumentName As String) As XElement
             Dim roots = Files.Select(Function(f) XElement.Load(f)).ToList()
@@ -149,15 +162,7 @@ Namespace Mellaria.SAF.StandIn
             Dim response As New XElement(ns + If(op = "BuyInvoiceRequest", "BuyInvoicesResponse", op.Replace("Request", "Response")), New XAttribute(XNamespace.Xmlns + "erp", ns.NamespaceName))
             Select Case op
                 Case "EInvoiceRequest"
-                    Dim einvoice = request.Element("E_Invoice")
-                    Dim invoices = If(einvoice Is Nothing, New List(Of XElement), einvoice.Elements("Invoice").ToList())
-                    If invoices.Count = 0 Then Return Fault("No invoices in request", Status)
-                    For Each invoice In invoices
-                        Keep(Folder(Service, "sale"), CStr(invoice.Attribute("invoiceId")), New XElement("E_Invoice", einvoice.Element("Header"), invoice))
-                    Next
-                    For Each pdf In request.Elements(ns + "PdfAttachment")
-                        File.WriteAllBytes(Path.Combine(Folder(Service, "pdf"), Path.GetFileName(CStr(pdf.Attribute("invoiceId"))) & ".pdf"), Convert.FromBase64String(pdf.Value))
-                    Next
+                    If Not KeepSent(Service, request.Element("E_Invoice"), request.Elements(ns + "PdfAttachment")) Then Return Fault("No invoices in request", Status)
                     response.Add(New XAttribute("status", "OK"))
                 Case "BuyInvoiceRequest", "BuyInvoiceExportRequest", "SaleInvoiceExportRequest", "CostReportExportRequest"
                     Dim cost As Boolean = op.StartsWith("Cost")
@@ -203,18 +208,10 @@ Namespace Mellaria.SAF.StandIn
             Select Case Op
                 Case "send"
                     Dim sent = XElement.Parse(Input)
-                    Dim einvoice = sent.Element("E_Invoice")
-                    Dim invoices = If(einvoice Is Nothing, New List(Of XElement), einvoice.Elements("Invoice").ToList())
-                    If invoices.Count = 0 Then Return Reply(1, "No invoices in request")
-                    Dim noBuyer = invoices.FirstOrDefault(Function(i) CStr(i.Attribute("regNumber")) = "")
+                    Dim noBuyer = sent.Descendants("Invoice").FirstOrDefault(Function(i) CStr(i.Attribute("regNumber")) = "")
                     If noBuyer IsNot Nothing Then Return Reply(2, "Buyer registry code missing on invoice " & CStr(noBuyer.Attribute("invoiceId")))
-                    For Each invoice In invoices
-                        Keep(Folder("fitek", "sale"), CStr(invoice.Attribute("invoiceId")), New XElement("E_Invoice", einvoice.Element("Header"), invoice))
-                    Next
-                    For Each pdf In sent.Elements("attachment")
-                        File.WriteAllBytes(Path.Combine(Folder("fitek", "pdf"), Path.GetFileName(CStr(pdf.Attribute("invoiceId"))) & ".pdf"), Convert.FromBase64String(pdf.Value))
-                    Next
-                    Return Reply(0, invoices.Count & " invoices accepted")
+                    If Not KeepSent("fitek", sent.Element("E_Invoice"), sent.Elements("attachment")) Then Return Reply(1, "No invoices in request")
+                    Return Reply(0, sent.Descendants("Invoice").Count() & " invoices accepted")
                 Case "count"
                     Return CStr(Directory.GetFiles(buy, "*.xml").Length)
                 Case "buy"
