@@ -87,6 +87,7 @@ Friend Class clsSOAP
         oRequest.ContentType = "text/xml;charset=""UTF-8"""
         oRequest.Accept = "text/xml"
         oRequest.Method = "POST"
+        oRequest.Timeout = HTTP_TIMEOUT
         xmlDoc = New XmlDocument
         Try
             ' The request is parsed before anything is sent, so a malformed caller fragment fails
@@ -96,15 +97,14 @@ Friend Class clsSOAP
             mResult = ex.Message
             Return False
         End Try
-        ' Exceptions from opening the request stream are not inside a Try and reach the caller,
-        ' leaving mResult unchanged.
-        st = oRequest.GetRequestStream()
-        Using st
-            xmlDoc.Save(st)
-            st.Close()
-        End Using
-
+        ' Exceptions from opening the request stream are caught below and give False with mResult
+        ' set.
         Try
+            st = oRequest.GetRequestStream()
+            Using st
+                xmlDoc.Save(st)
+                st.Close()
+            End Using
 
             SendRequest = False
             oResponse = DirectCast(oRequest.GetResponse, HttpWebResponse)
@@ -221,7 +221,7 @@ Friend Class clsSOAP
         End If
 
 
-        sBody += "<erp:" & sterp & " format=""AXAPTA"" replace=""NO"" parse=""YES"" authPhrase=""" & AuthPhrase & """>"
+        sBody += "<erp:" & sterp & " format=""AXAPTA"" replace=""" & If(Replace_Renamed, "YES", "NO") & """ parse=""YES"" authPhrase=""" & AuthPhrase & """>"
 
         sBody += mBody
 

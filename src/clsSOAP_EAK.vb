@@ -95,13 +95,13 @@ Class clsSOAP_EAK
             Return False
         End Try
 
-        ' This block sits outside the Try below, so a failure while connecting or writing the
-        ' body is thrown to the caller instead of being returned as False with Result set.
-        Using Stream As IO.Stream = hwr.GetRequestStream()
-            Request.Save(Stream)
-            Stream.Close()
-        End Using
+        ' A failure while connecting or writing the body is caught below, so it returns False
+        ' with Result set.
         Try
+            Using Stream As IO.Stream = hwr.GetRequestStream()
+                Request.Save(Stream)
+                Stream.Close()
+            End Using
             ' Every Catch below leaves the result False.
             SendRequest = False
             Dim hwrs As HttpWebResponse = hwr.GetResponse
@@ -229,7 +229,7 @@ Class clsSOAP_EAK
         End If
 
         sReq = sReq & "<erp:" & sRpcStruct
-        sReq = sReq & " format=""AXAPTA"" replace=""NO"" parse=""YES"" authPhrase=""" & AuthPhrase & """>" & mBody
+        sReq = sReq & " format=""AXAPTA"" replace=""" & If(Replace_Renamed, "YES", "NO") & """ parse=""YES"" authPhrase=""" & AuthPhrase & """>" & mBody
         sReq = sReq & "</erp:" & sRpcStruct & "></soap:Body></soap:Envelope>"
 
         SendRegisters = False

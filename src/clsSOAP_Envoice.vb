@@ -95,6 +95,7 @@ Friend Class clsSOAP_Envoice
         request.Accept = "text/xml"
         iStep = 5
         request.Method = "POST"
+        request.Timeout = HTTP_TIMEOUT
         iStep = 6
         Dim xmlDoc As New XmlDocument()
         iStep = 7
@@ -114,21 +115,21 @@ Friend Class clsSOAP_Envoice
             Exit Function
         End Try
         iStep = 13
-        ' GetRequestStream sits outside any Try, so connection failures here reach the caller
-        ' as exceptions rather than as a False result.
-        Using stream As System.IO.Stream = request.GetRequestStream()
-            iStep = 14
-            ' Saving writes UTF-8 as declared in the envelope header, matching the charset in
-            ' ContentType.
-            xmlDoc.Save(stream)
-            iStep = 15
-            stream.Close()
-            iStep = 16
-        End Using
-        iStep = 17
-        ' At this point we have a SOAP request wrapped in a XML document.
-
+        ' GetRequestStream sits inside the Try, so connection failures here give a False result
+        ' with mResult set, as a failed response does.
         Try
+            Using stream As System.IO.Stream = request.GetRequestStream()
+                iStep = 14
+                ' Saving writes UTF-8 as declared in the envelope header, matching the charset in
+                ' ContentType.
+                xmlDoc.Save(stream)
+                iStep = 15
+                stream.Close()
+                iStep = 16
+            End Using
+            iStep = 17
+            ' At this point we have a SOAP request wrapped in a XML document.
+
             iStep = 18
             ' Setting this before the call makes every catch branch below leave the result
             ' False.
@@ -282,7 +283,7 @@ Friend Class clsSOAP_Envoice
 
     ''' <summary>
     ''' Sends one master-data registry of the kind named by SAFType, with format AXAPTA, replace
-    ''' NO and parse YES.
+    ''' YES when Replace_Renamed is True (else NO) and parse YES.
     ''' </summary>
     Public Function SendRegisters(ByRef mBody As String,
                                   ByRef SAFType As String,
@@ -308,7 +309,7 @@ Friend Class clsSOAP_Envoice
         End If
 
         strBody = strBody & "<erp:" & strBaseName
-        strBody = strBody & " format=""AXAPTA"" replace=""NO"" parse=""YES"" authPhrase=""" & AuthPhrase & """>" + mBody
+        strBody = strBody & " format=""AXAPTA"" replace=""" & If(Replace_Renamed, "YES", "NO") & """ parse=""YES"" authPhrase=""" & AuthPhrase & """>" + mBody
         strBody = strBody & "</erp:" & strBaseName & "></soap:Body></soap:Envelope>"
 
         bSuccess = False
