@@ -202,6 +202,7 @@ Public Class EAKInvExp
             send_success = False
             rows = ""
             irecs = 0
+            ExportReports = Nothing
             ' Takes up to BatchSize ids per send, so 2500 records go out as batches of 1000, 1000
             ' and 500. NextRec runs before the EOF test, so the outer loop resumes at the first
             ' record not yet sent.
@@ -215,8 +216,10 @@ Public Class EAKInvExp
             rows = "id in (" & Mid(rows, 2) & ")"
 
             ' The name is built from the current time down to seconds as day, month, year, hour,
-            ' minute, second.
-            fname = Vb6Format(Now(), "DDMMYYYYHHNNSS") & ".xml"
+            ' minute, second, plus a random 0-99 suffix, so that batches made within the same
+            ' second usually get distinct names.
+            Randomize()
+            fname = Vb6Format(Now(), "DDMMYYYYHHNNSS") & "_" & Int(Rnd() * 100) & ".xml"
             fname_path = AppDataPath & ExportPath & "\" & fname
 
             ' Same time-based stem as the XML file; Len - 4 strips ".xml".
@@ -301,8 +304,7 @@ Public Class EAKInvExp
                             ExportReports = New Dictionary(Of String, String)()
                         End If
                         ' For consignment notes the PDF is keyed by the linked invoice id rather
-                        ' than the note id. Dictionary.Add raises on a key already present, which
-                        ' jumps to Err_ and ends the whole export.
+                        ' than the note id, so notes of one invoice share one PDF.
                         If SAFObject.SAFType = "SDConsignmD" Then
                             sSend = "select IDSDInvoice from L_SDConsignmD with (nolock) where IDRef=" & arr(i)
                             Dim invrs As ISAFObject = mSAFConnect.Parent.InitObject(sSend, "", "", "", SAFRecordSetType.SAF_SQLro)
@@ -310,7 +312,7 @@ Public Class EAKInvExp
                                 arr(i) = Convert.ToString(invrs.Field("idsdinvoice"))
                             End If
                         End If
-                        ExportReports.Add(arr(i), pdf_string)
+                        ExportReports(arr(i)) = pdf_string
 
                     End If
                 Next i
@@ -381,7 +383,7 @@ NextRecord:
                 mSAFConnect.ExecuteSQL(sSend, SQLExecuteEnum.SAF_ExecuteNoOutput)
             Else
                 If Log Then
-                    sSend = "insert into saflog (ts,action,description,saftype,recid,idsafuser,name,docdate) select " & SQLDate(Now(), True, True) & "," & SAFLogActions.SAFLA_Error & ",'" & If(bEnvoice, "Envoice: ", "EAK: ") & SStr(safStrings.str_SOAPSendSuccess) & "','" & SAFObject.SAFType & "',g.id," & mSAFConnect.UserID & ",g.sourcedocno,g.docdate from gdocument g where " & rows
+                    sSend = "insert into saflog (ts,action,description,saftype,recid,idsafuser,name,docdate) select " & SQLDate(Now(), True, True) & "," & SAFLogActions.saAuditSend & ",'" & If(bEnvoice, "Envoice: ", "EAK: ") & SStr(safStrings.str_SOAPSendSuccess) & "','" & SAFObject.SAFType & "',g.id," & mSAFConnect.UserID & ",g.sourcedocno,g.docdate from gdocument g where " & rows
                     mSAFConnect.ExecuteSQL(sSend, SQLExecuteEnum.SAF_ExecuteNoOutput)
                 End If
                 ' Counts only records in batches the service accepted.
@@ -396,7 +398,7 @@ NextRecord:
             MsgText = ""
         Loop
 ' Reached both when the loop finishes and on any runtime error. ExportedCount is stored in either
-' case.
+' case, and a runtime error shows the error box as batch errors do.
 Err_:
         ParamsValue(mProperties, "ExportedCount") = ExportedCount
         sErr = Err.Description
@@ -404,7 +406,7 @@ Err_:
 
         mSAFObj = Nothing
         so = Nothing
-        If mErrText = "" Then
+        If mErrText = "" And sErr = "" Then
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, enuSAFNotifies.SAF_StatusText, "", Nothing)
                 If docstatus Then

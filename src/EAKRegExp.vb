@@ -227,8 +227,10 @@ Public Class EAKRegExp
             ' rows.
             ExpString = "id in (" & Mid(ExpString, 2) & ")"
 
-            ' The timestamp has one-second resolution.
-            EAKFileName = curType & "_" & Vb6Format(Now(), "DDMMYYYYHHNNSS") & ".xml"
+            ' The timestamp has one-second resolution, so a random 0-99 suffix follows it, and
+            ' batches made within the same second usually get distinct names.
+            Randomize()
+            EAKFileName = curType & "_" & Vb6Format(Now(), "DDMMYYYYHHNNSS") & "_" & Int(Rnd() * 100) & ".xml"
             RegisterFileName = mAppDataFolder & ExportPath & "\" & EAKFileName
 
             RegExpPlugin = New SAFEInvoiceImpExpNET.DefaultPlugin
@@ -292,7 +294,7 @@ Cont:
                 End If
             Else
                 If AuditsOn Then
-                    SQL = "insert into saflog (ts,action,description,saftype,recid,idsafuser,name) select " & SQLDate(Now, True, True) & "," & SAFEventTypeEnum.SAF_EVENT_ERROR & ",'" & Replace(SStr(safStrings.str_SOAPRSendSuccess), "'", "''") & "','" & curType & "',g.id," & CStr(mSAFConnect.UserID) & ",g.code from " & curType & " g where " & ExpString
+                    SQL = "insert into saflog (ts,action,description,saftype,recid,idsafuser,name) select " & SQLDate(Now, True, True) & "," & SAFLogActions.saAuditSend & ",'" & Replace(SStr(safStrings.str_SOAPRSendSuccess), "'", "''") & "','" & curType & "',g.id," & CStr(mSAFConnect.UserID) & ",g.code from " & curType & " g where " & ExpString
                     mSAFConnect.ExecuteSQL(SQL, SQLExecuteEnum.SQLExec_LogAudit)
                 End If
             End If

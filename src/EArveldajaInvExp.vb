@@ -207,6 +207,7 @@ Public Class EArveldajaInvExp
 
             ErrText = ""
             XMLok = False
+            pdfContent = New Byte() {}
 
             idx = CInt(mSAFObj.Field("id"))
             Dim recFilter As String = "id in (" & idx & ")"
@@ -225,6 +226,11 @@ Public Class EArveldajaInvExp
                         XMLok = False
                         GoTo NextISAFObject
                     End If
+                Else
+                    'A note with no invoice link row has no invoice either
+                    ErrText = Convert.ToString(mSAFObj.Field("sourcedocno")) & ": " & SStr(safStrings.str_eaInvoiceMissing)
+                    mErrText = mErrText & vbCrLf & ErrText
+                    GoTo NextISAFObject
                 End If
             End If
 
@@ -305,6 +311,9 @@ Public Class EArveldajaInvExp
                     XMLok = False
                     GoTo NextISAFObject
                 End If
+            Else
+                'The caller's XML is sent as it is
+                File.WriteAllText(xmlPath, xmlString)
             End If
 
             addPdf = True
@@ -433,7 +442,7 @@ NextISAFObject:
                 If eInvoiceLog Then
                     SQL = "insert into saflog (ts,action,description,saftype,recid,idsafuser,name,docdate)" &
                             " select " & SQLDate(Now, True, True) & "," &
-                            SAFTypeLibNET.SAFLogActions.safETInvSOAP_Error &
+                            SAFTypeLibNET.SAFLogActions.saAuditSend &
                             ",'" & "E-arveldaja: " & SStr(safStrings.str_SOAPSendSuccess) & vbCrLf & ErrText &
                             "','" & SAFObject.SAFType & "',g.id," & mSAFConnect.UserID & ",g.sourcedocno,g.docdate" &
                             " from gdocument g where " & recFilter
@@ -464,7 +473,7 @@ XFinish:
         mSAFObj = Nothing
         eakProxy = Nothing
 
-        If mErrText = "" Then
+        If mErrText = "" And errDescription = "" Then
             If Not mCallback Is Nothing Then
                 mCallback.Notify(124, 1, "", Nothing)
                 If uError Then

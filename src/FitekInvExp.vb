@@ -277,6 +277,7 @@ Public Class FitekInvExp
             ' Counts the ids in this batch. They are added to ExportedCount only when the batch is
             ' sent successfully.
             ProcessedCount = 0
+            attfiles = Nothing
 
             'Package queries by 1000 records
             i = 1
@@ -298,9 +299,11 @@ Public Class FitekInvExp
             SendSaleIDList = Mid(QueryDocNo, 2)
             QueryDocNo = "id in (" & Mid(QueryDocNo, 2) & ")"
 
-            ' The name is 14 digits of day, month, year, hour, minute and second plus ".xml". The
+            ' The name is 14 digits of day, month, year, hour, minute and second, a random 0-99
+            ' suffix so that batches made within the same second usually differ, and ".xml". The
             ' PDF below shares the same stem.
-            fn = Vb6Format(Now(), "DDMMYYYYHHNNSS") & ".xml"
+            Randomize()
+            fn = Vb6Format(Now(), "DDMMYYYYHHNNSS") & "_" & Int(Rnd() * 100) & ".xml"
             tFN = fnp + ExportPath + "\" + fn
 
             PDFFileName = Left(fn, Len(fn) - 4) & ".pdf"
@@ -415,8 +418,7 @@ Public Class FitekInvExp
                             attfiles = New Dictionary(Of String, String)
                         End If
                         ' A delivery note linked to an invoice is keyed under the invoice id.
-                        ' Otherwise it keeps its own id. Dictionary.Add raises on a duplicate key,
-                        ' which ends the whole run through HError.
+                        ' Otherwise it keeps its own id. Notes of one invoice share one PDF.
                         If SAFObject.SAFType = "SDConsignmD" Then
                             'OASI-2034: Kui SDConsignmD`s on link SDINvoice külge, siis võta info Sinna
                             rsObjSQL = "select IDSDInvoice from L_SDConsignmD with (nolock) where IDRef=" & SendSaleArr(i)
@@ -426,7 +428,7 @@ Public Class FitekInvExp
                                 SendSaleArr(i) = Convert.ToString(rsID.Field("idsdinvoice"))
                             End If
                         End If
-                        attfiles.Add(SendSaleArr(i), BinString)
+                        attfiles(SendSaleArr(i)) = BinString
                     End If
                 Next i
                 'CREATE Report ends
@@ -543,7 +545,7 @@ HError:
         mSAFObj = Nothing
         tProxy = Nothing
 
-        If mErrText = "" Then
+        If mErrText = "" And myBalanceRp = "" Then
             If Not mCallback Is Nothing Then
                 Call mCallback.Notify(124, enuSAFNotifies.saDataRowsProcessed)
                 If Not bAutoExport Then Call mCallback.MsgBox(124, SStr(str_ExportOK), SAFMsgBoxStyle.saInformation)

@@ -47,9 +47,10 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         saoMaskAudits = &HFFFF
     End Enum
 
+    ''' <summary>The action of a log row: an error, or a send.</summary>
     Public Enum SAFLogActions
         SAFLA_Error = 9
-        saAuditSend = 9
+        saAuditSend = 10
         safETInvSOAP_Error = 9
     End Enum
 
