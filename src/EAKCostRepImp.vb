@@ -83,6 +83,7 @@ Imports System.Xml
         Dim Identifier As String = ""
         Dim LastTSOptionName As String
         Dim SinceTS As String = ""
+        Dim strNewTS As String
         Dim ImportValues As Dictionary(Of String, String)
         Dim ImportOK As Boolean
         Dim EInvoicePlugin As ISAFImportExportNET
@@ -152,6 +153,7 @@ Imports System.Xml
             ' The file name comes from the current time to the second, in the order day, month,
             ' year, hour, minute, second, plus a random 0-99 suffix, so that batches fetched within
             ' the same second usually get distinct names.
+            Randomize()
             ImpFullName = Vb6Format(Now(), "DDMMYYYYHHNNSS") & "_" & Int(Rnd() * 100) & ".xml"
             ExpFullName = AbsolutePath & ImportPath & "\" & ImpFullName
             oEakCosts.Since = SinceTS
@@ -159,15 +161,7 @@ Imports System.Xml
                 mErrText = SStr(str_ErrDataLoad) & vbNewLine & oEakCosts.Result
                 GoTo ErrEndOfFunction
             Else
-                Dim strNewTS As String
                 strNewTS = oEakCosts.LastTS
-                ' The option is only written when the stamp contains dashes. Otherwise the stored
-                ' value stays, and the next run starts from it again.
-                If strNewTS Like "*-*-*" Then
-                    strNewTS = Mid(strNewTS, 9, 2) & "-" & Mid(strNewTS, 6, 2) & "-" & Left(strNewTS, 4) & " " & Mid(strNewTS, 12, 8)
-                    mSAFConnect.SetUserOption(0, "E-Invoice", LastTSOptionName, strNewTS, False)
-                    SinceTS = strNewTS
-                End If
                 LastDocument = oEakCosts.LastDocument
                 oEakCosts.Since = SinceTS
             End If
@@ -190,6 +184,14 @@ Imports System.Xml
             ParamsValue(EInvoicePlugin.Properties, "EAK") = True
             EInvoicePlugin.Callback = mCallback
             Call EInvoicePlugin.ImportData(mSAFConnect, ExpFullName)
+            ' The option is only written when the stamp contains dashes, and only once the batch is
+            ' imported, so a batch that could not be saved or imported is fetched again on the
+            ' next run. Otherwise the stored value stays, and the next run starts from it again.
+            If strNewTS Like "*-*-*" Then
+                strNewTS = Mid(strNewTS, 9, 2) & "-" & Mid(strNewTS, 6, 2) & "-" & Left(strNewTS, 4) & " " & Mid(strNewTS, 12, 8)
+                mSAFConnect.SetUserOption(0, "E-Invoice", LastTSOptionName, strNewTS, False)
+                SinceTS = strNewTS
+            End If
 
             ' A non-empty EAKError set by the cost-report plugin decides where the file goes. The
             ' return value of ImportData is not read, and the loop carries on either way.

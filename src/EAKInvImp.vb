@@ -105,6 +105,7 @@ Public Class EAKInvImp
         Dim vEAKXMLFormat As String
         Dim vMask As String
         Dim vIdentifier As String
+        Dim vUsername As String
         Dim mSOAP As SOAPInterface
 
         Dim mLastdate As String
@@ -132,7 +133,7 @@ Public Class EAKInvImp
         vLastImportDate = tType & "LastImportDate"
 
         If mProperties.Exists(tType & "Username") Then
-            plugMask = Convert.ToString(mProperties.get_ParamsValue(tType & "Username"))
+            vUsername = Convert.ToString(mProperties.get_ParamsValue(tType & "Username"))
         End If
 
         ' This is checked last, so a Passphrase property wins over the owner option.
@@ -248,13 +249,6 @@ Public Class EAKInvImp
                 ' position 11.
                 mLastTS = mSOAP.LastTS
                 mLastdate = mLastTS
-                If mLastTS Like "*-*-*" Then
-                    mLastTS = Mid(mLastTS, 9, 2) & "-" & Mid(mLastTS, 6, 2) & "-" & Left(mLastTS, 4) & " " & Mid(mLastTS, 12)
-
-                    ' The timestamp is saved as soon as a batch arrives, before the batch is filed
-                    ' or imported.
-                    mSAFConnect.SetUserOption(0, "E-Invoice", vLastImportDate, mLastTS)
-                End If
 
                 bAllReceived = mSOAP.LastDocument
 
@@ -287,6 +281,13 @@ Public Class EAKInvImp
                 End If
                 mImport.Callback = mCallback
                 mImport.ImportData(mSAFConnect, tFilename)
+                If mLastTS Like "*-*-*" Then
+                    mLastTS = Mid(mLastTS, 9, 2) & "-" & Mid(mLastTS, 6, 2) & "-" & Left(mLastTS, 4) & " " & Mid(mLastTS, 12)
+
+                    ' The timestamp is saved once the batch has been imported, so a batch that
+                    ' could not be saved or imported is fetched again on the next run.
+                    mSAFConnect.SetUserOption(0, "E-Invoice", vLastImportDate, mLastTS)
+                End If
                 ' A non-empty EAKError sends the batch file to ImpErrorsPath, otherwise it goes to
                 ' ImportedPath, keeping its name either way. A failed Move jumps to CHYBA.
                 If Convert.ToString(mImport.Properties.get_ParamsValue("EAKError")) <> "" Then
@@ -296,10 +297,12 @@ Public Class EAKInvImp
                     System.IO.File.Move(tFilename, tAppDataPath & Globals.ImportedPath & "\" & vMask)
                 End If
                 ' Invoices the importer registered are confirmed to the operator even when
-                ' EAKError was set. A False result does not stop the loop.
+                ' EAKError was set. A False result stops the loop with the operator's reason.
                 If mImport.Properties.Exists("EAKInvoices") Then
                     lclDocs = mImport.Properties.get_ParamsValue("EAKInvoices")
                     If mSOAP.SendRegisteredInvoices(lclDocs) = False Then
+                        mErrText = SStr(UIStrings.safStrings.str_ErrDataLoad) & vbNewLine & mSOAP.Result
+                        GoTo CHYBA
                     End If
                 End If
 

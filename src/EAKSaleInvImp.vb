@@ -169,7 +169,7 @@ Public Class EAKSaleInvImp
     '30-01-2010 12:30:00 dd-mm-yyyy hh:nn:ss
 
     If mProperties.Exists(tType & "Username") Then
-      sPassPhrase = SAFServFunctions.ParamsValue(mProperties, tType & "Username")
+      sUID = SAFServFunctions.ParamsValue(mProperties, tType & "Username")
     End If
 
     ' Values in Properties override the owner options read above.
@@ -283,14 +283,6 @@ Public Class EAKSaleInvImp
       LastTS = invoke.LastTS
       sLastDate = LastTS
 
-      ' LastTS is saved only when it holds dashes. The pattern yyyy-mm-dd?hh:nn:ss is stored as
-      ' dd-mm-yyyy hh:nn:ss, dropping the separator at position 11. sLastDate keeps the operator's
-      ' own format for the next request.
-      If LastTS Like "*-*-*" Then
-        LastTS = Mid(LastTS, 9, 2) & "-" & Mid(LastTS, 6, 2) & "-" & Left(LastTS, 4) & " " & Mid(LastTS, 12)
-        mSAFConnect.SetUserOption(ownerCurrent, "E-Invoice", sNewDateOptionName, LastTS, False)
-      End If
-
       LastDocument = invoke.LastDocument
 
         invoke.Since = sLastDate
@@ -319,6 +311,15 @@ Public Class EAKSaleInvImp
         End If
         oDAF.Callback = mCallback
         oDAF.ImportData(mSAFConnect, sEAKFolder)
+
+        ' LastTS is saved only when it holds dashes, and only once the batch is imported, so a
+        ' batch that could not be saved or imported is fetched again on the next run. The pattern
+        ' yyyy-mm-dd?hh:nn:ss is stored as dd-mm-yyyy hh:nn:ss, dropping the separator at position
+        ' 11. sLastDate keeps the operator's own format for the next request.
+        If LastTS Like "*-*-*" Then
+            LastTS = Mid(LastTS, 9, 2) & "-" & Mid(LastTS, 6, 2) & "-" & Left(LastTS, 4) & " " & Mid(LastTS, 12)
+            mSAFConnect.SetUserOption(ownerCurrent, "E-Invoice", sNewDateOptionName, LastTS, False)
+        End If
 
         ' A non-empty EAKError from the importer files the batch under import errors. Either way
         ' the file leaves the import folder.

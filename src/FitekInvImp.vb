@@ -266,11 +266,12 @@ Public Class FitekInvImp
                 System.IO.File.Move(mImpFileName, tdir & Globals.ImportedPath & "\" & xmlFilename)
             End If
             ' Ids are reported even when EAKError was set, for whatever invoices the importer
-            ' listed.
+            ' listed. A failed report stops the loop with the operator's reason.
             If mImpLVL.Properties.Exists("EAKInvoices") Then
                 mEAKInvoices = ParamsValue(mImpLVL.Properties, "EAKInvoices")
                 If (fitekProxy.SendExternalIdsDict(mEAKInvoices) Is Nothing) Then
-
+                    mErrText = SStr(UIStrings.safStrings.str_ErrDataLoad) & vbNewLine & fitekProxy.LastError
+                    GoTo Err_Renamed
                 End If
             End If
             mImpLVL = Nothing

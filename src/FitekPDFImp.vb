@@ -193,8 +193,10 @@ Imports Mellaria.SAF.SAFFitekProxy
     End Function
     ''' <summary>
     ''' Expects XML with an Attachments root, attachment children, a type attribute and Base64 text.
-    ''' Writes the first attachment whose type is "pdf", matched case-insensitively. Returns False
-    ''' if none matches or anything throws, for example a missing type attribute.
+    ''' For the PDF type, writes the first attachment whose type is "pdf", matched
+    ''' case-insensitively. For any other type, the service returned only attachments of the type
+    ''' asked for, so the first one is written. Returns False if none matches or anything throws,
+    ''' for example a missing type attribute when PDF is asked for.
     ''' </summary>
     Private Function SavePDF(ByVal Filename As String, ByVal FileContent As String, Optional ByVal pType As eAttachmentTypes = eAttachmentTypes.PDF) As Boolean
 
@@ -213,7 +215,7 @@ Imports Mellaria.SAF.SAFFitekProxy
             X = 5
             For Each mNode In nodes
                 X = 6
-                If mNode.Attributes("type").InnerText = "pdf" Then
+                If pType <> eAttachmentTypes.PDF OrElse mNode.Attributes("type").InnerText = "pdf" Then
                     X = 7
                     mBinContent = System.Convert.FromBase64String(mNode.InnerText)
                     X = 8
