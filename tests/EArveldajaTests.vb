@@ -10,7 +10,23 @@ Public Class EArveldajaTests
             Assert.Contains("SAF_10000001_A-1002_2.pdf", held)
             Assert.Contains("channel=Omniva", File.ReadAllText(Path.Combine(h.ServerData, "earveldaja", "SAF_10000001_A-1001_1.txt")))
             Assert.Equal("OK: Invoice SAF_10000001_A-1001_1 forwarded to Omniva", h.Sql("select einvoicesendstatus from sdinvoice where id=1")(0)("einvoicesendstatus"))
-            Assert.Equal(2, h.Sql("select * from saflog where description like 'E-arveldaja: Invoices successfully sent%'").Count)
+            Assert.Equal(2, h.Sql("select * from saflog where description like 'E-arveldaja: Invoices successfully sent%' and action=@p0", CInt(SAFLogActions.saAuditSend)).Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EachInvoiceGoesWithItsOwnPdfOnlyAndACallersXmlIsSent()
+        Using h As New Harness()
+            h.Sql("insert into grcompany values (6, 'OTHER', 'Other AS', '10000006', '', 'pEAB')")
+            h.Sql("update sdinvoice set idgrcompany=6 where id=2")
+            h.Sql("insert into grcompreport values (2, 'SDInvoice', 1)")
+            Assert.Contains("Data successfully sent", h.Run("EArveldajaInvExp", "SDInvoice", "1,2", "DefaultReportID=0"))
+            Dim held = h.Held("earveldaja", "")
+            Assert.Contains("SAF_10000001_A-1001_1.pdf", held)
+            Assert.Contains("SAF_10000001_A-1002_2.xml", held)
+            Assert.DoesNotContain("SAF_10000001_A-1002_2.pdf", held)
+            h.Run("EArveldajaInvExp", "SDInvoice", "XMLString=<E_Invoice><Header/><Invoice invoiceId=""caller""/></E_Invoice>")
+            Assert.Contains("caller", File.ReadAllText(Path.Combine(h.ServerData, "earveldaja", "SAF_10000001_A-1001_1.xml")))
         End Using
     End Sub
 

@@ -11,7 +11,10 @@ Public Class EakEnvoiceTests
             Assert.Equal({"1.pdf", "2.pdf"}, h.Held("eak", "pdf").OrderBy(Function(f) f))
             Assert.Equal(2, h.Files("EAK", "Sent").Length)
             Assert.Equal(2, h.Sql("select * from sdinvoice where einvoicesendstatus='OK' and einvoicesentts > '2000'").Count)
-            Assert.Equal(2, h.Sql("select * from saflog where description='EAK: Invoices successfully sent'").Count)
+            Assert.Equal(2, h.Sql("select * from saflog where description='EAK: Invoices successfully sent' and action=@p0", CInt(SAFLogActions.saAuditSend)).Count)
+            h.Sql("insert into sdconsignmd values (13, 'S-13', '2026-12-06', 2, 1, 40.00)")
+            Assert.Contains("Data successfully sent", h.Run("EAKInvExp", "SDConsignmD", "11,13"))
+            Assert.Equal(4, h.Held("eak", "sale").Length)
         End Using
     End Sub
 
@@ -31,7 +34,7 @@ Public Class EakEnvoiceTests
             For i As Integer = 1 To 3
                 h.Put("eak", "buy", "p" & i & ".xml", Harness.Purchase("EAK-" & i, "P-" & i))
             Next
-            h.Run("EAKInvImp", "PDInvoice")
+            h.Run("EAKInvImp", "PDInvoice", "EAKUsername=10000001")
             Dim rows = h.Sql("select * from pdinvoice order by invoiceid")
             Assert.Equal({"EAK-1", "EAK-2", "EAK-3"}, rows.Select(Function(r) CStr(r("invoiceid"))))
             Assert.All(rows, Sub(r) Assert.Equal(5L, r("idgrcompany")))
@@ -56,7 +59,7 @@ Public Class EakEnvoiceTests
     Public Sub EAKSaleInvImpImportsTheSentInvoices()
         Using h As New Harness()
             h.Run("EAKInvExp", "SDInvoice", "2")
-            h.Run("EAKSaleInvImp", "SDInvoice")
+            h.Run("EAKSaleInvImp", "SDInvoice", "EAKUsername=10000001")
             Assert.Single(h.Sql("select * from sdinvoice where invoiceid='2' and sourcedocno='A-1002' and idgrcompany=2"))
             Assert.Single(h.Files("EAK", "Imported"))
         End Using
@@ -90,7 +93,8 @@ Public Class EakEnvoiceTests
             Dim sent = File.ReadAllText(Path.Combine(h.ServerData, "eak", "registers", Assert.Single(h.Held("eak", "registers"))))
             Assert.Contains("AccountPlanRequest", sent)
             Assert.Contains("<code>2000</code>", sent)
-            Assert.Equal(2, h.Sql("select * from saflog where saftype='BRAccount' and description='Registers successfully sent'").Count)
+            Assert.Contains("replace=""YES""", sent)
+            Assert.Equal(2, h.Sql("select * from saflog where saftype='BRAccount' and description='Registers successfully sent' and action=@p0", CInt(SAFLogActions.saAuditSend)).Count)
         End Using
     End Sub
 
@@ -101,7 +105,9 @@ Public Class EakEnvoiceTests
             h.Run("EAKRegExp", "GRArticle", "1")
             Assert.StartsWith("ItemRegistryRequest-", Assert.Single(h.Held("envoice", "registers")))
             Assert.StartsWith("DimensionRegistryRequest-", Assert.Single(h.Held("eak", "registers")))
-            Assert.Contains("<code>ART1</code>", File.ReadAllText(Directory.GetFiles(Path.Combine(h.ServerData, "envoice", "registers"))(0)))
+            Dim sent = File.ReadAllText(Directory.GetFiles(Path.Combine(h.ServerData, "envoice", "registers"))(0))
+            Assert.Contains("<code>ART1</code>", sent)
+            Assert.Contains("replace=""YES""", sent)
         End Using
     End Sub
 
@@ -147,6 +153,12 @@ Public Class EakEnvoiceTests
             Assert.Equal("1899-12-30T00:00:00", row("einvoicesentts"))
             Assert.Contains("Authentication failed", CStr(row("einvoicesendstatus")))
             Assert.Single(h.Sql("select * from saflog where description like 'EAK: Sending invoices failed%Authentication failed%'"))
+            h.SetOption("EnvoiceUrl", "http://127.0.0.1:1/envoice")
+            Assert.Contains("Sending invoices failed", h.Run("EnvoiceInvExp", "SDInvoice", "2"))
+            Assert.Single(h.Files("Envoice", "ExpErrors"))
+            h.SetOption("EAKUrl", "http://127.0.0.1:1/eak")
+            Assert.Contains("Sending registers failed", h.Run("EAKRegExp", "GRUnit"))
+            Assert.Single(h.Files("EAK", "ExpErrors").Where(Function(f) f.Contains("GRUnit")))
         End Using
     End Sub
 
