@@ -15,7 +15,7 @@ Public Class EArveldajaTests
     End Sub
 
     <Fact>
-    Public Sub EachInvoiceGoesWithItsOwnPdfOnlyAndACallersXmlIsSent()
+    Public Sub EachInvoiceGoesWithItsOwnPdfOnly()
         Using h As New Harness()
             h.Sql("insert into grcompany values (6, 'OTHER', 'Other AS', '10000006', '', 'pEAB')")
             h.Sql("update sdinvoice set idgrcompany=6 where id=2")
@@ -25,7 +25,13 @@ Public Class EArveldajaTests
             Assert.Contains("SAF_10000001_A-1001_1.pdf", held)
             Assert.Contains("SAF_10000001_A-1002_2.xml", held)
             Assert.DoesNotContain("SAF_10000001_A-1002_2.pdf", held)
-            h.Run("EArveldajaInvExp", "SDInvoice", "XMLString=<E_Invoice><Header/><Invoice invoiceId=""caller""/></E_Invoice>")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ACallersXmlIsSentForTheCurrentInvoice()
+        Using h As New Harness()
+            Assert.Contains("Data successfully sent", h.Run("EArveldajaInvExp", "SDInvoice", "XMLString=<E_Invoice><Header/><Invoice invoiceId=""caller""/></E_Invoice>"))
             Assert.Contains("caller", File.ReadAllText(Path.Combine(h.ServerData, "earveldaja", "SAF_10000001_A-1001_1.xml")))
         End Using
     End Sub

@@ -12,9 +12,16 @@ Public Class EakEnvoiceTests
             Assert.Equal(2, h.Files("EAK", "Sent").Length)
             Assert.Equal(2, h.Sql("select * from sdinvoice where einvoicesendstatus='OK' and einvoicesentts > '2000'").Count)
             Assert.Equal(2, h.Sql("select * from saflog where description='EAK: Invoices successfully sent' and action=@p0", CInt(SAFLogActions.saAuditSend)).Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NotesOfOneInvoiceShareItsPdf()
+        Using h As New Harness()
+            h.Sql("update safuseroption set value='1' where name='AddPdf'")
             h.Sql("insert into sdconsignmd values (13, 'S-13', '2026-12-06', 2, 1, 40.00)")
             Assert.Contains("Data successfully sent", h.Run("EAKInvExp", "SDConsignmD", "11,13"))
-            Assert.Equal(4, h.Held("eak", "sale").Length)
+            Assert.Equal(2, h.Held("eak", "sale").Length)
         End Using
     End Sub
 

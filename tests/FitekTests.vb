@@ -9,10 +9,16 @@ Public Class FitekTests
             Assert.Equal(2, h.Sql("select * from sdinvoice where einvoicesendstatus='OK'").Count)
             Assert.Equal(2, h.Sql("select * from saflog where description='Fitek: Invoices successfully sent'").Count)
             Assert.Single(h.Files("Fitek", "Sent"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NotesOfOneInvoiceShareItsPdf()
+        Using h As New Harness()
             h.Sql("update safuseroption set value='1' where name='AddPdf'")
             h.Sql("insert into sdconsignmd values (13, 'S-13', '2026-12-06', 2, 1, 40.00)")
             Assert.Contains("Data successfully sent", h.Run("FitekInvExp", "SDConsignmD", "11,13"))
-            Assert.Equal(4, h.Held("fitek", "sale").Length)
+            Assert.Equal(2, h.Held("fitek", "sale").Length)
         End Using
     End Sub
 
@@ -28,10 +34,14 @@ Public Class FitekTests
             Assert.Equal(rows.Select(Function(r) r("invoiceid") & ";" & r("id")), File.ReadAllLines(Path.Combine(h.ServerData, "fitek", "registered.txt")))
             Assert.Empty(h.Held("fitek", "buy"))
             Assert.Contains("not yet avaliable in Fitek web service", h.Run("FitekInvImp", "PDInvoice"))
-            Dim registered = Path.Combine(h.ServerData, "fitek", "registered.txt")
-            File.Delete(registered)
-            Directory.CreateDirectory(registered)
-            h.Put("fitek", "buy", "p4.xml", Harness.Purchase("FIT-4", "P-4"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFailedIdReportStopsTheImport()
+        Using h As New Harness()
+            Directory.CreateDirectory(Path.Combine(h.ServerData, "fitek", "registered.txt"))
+            h.Put("fitek", "buy", "p1.xml", Harness.Purchase("FIT-1", "P-1"))
             Assert.Contains("Receiving data error", h.Run("FitekInvImp", "PDInvoice"))
         End Using
     End Sub
