@@ -22,6 +22,8 @@ Public Class EakEnvoiceTests
             h.Sql("insert into sdconsignmd values (13, 'S-13', '2026-12-06', 2, 1, 40.00)")
             Assert.Contains("Data successfully sent", h.Run("EAKInvExp", "SDConsignmD", "11,13"))
             Assert.Equal(2, h.Held("eak", "sale").Length)
+            Assert.Contains("Data successfully sent", h.Run("FitekInvExp", "SDConsignmD", "11,13"))
+            Assert.Equal(2, h.Held("fitek", "sale").Length)
         End Using
     End Sub
 

@@ -13,16 +13,6 @@ Public Class FitekTests
     End Sub
 
     <Fact>
-    Public Sub NotesOfOneInvoiceShareItsPdf()
-        Using h As New Harness()
-            h.Sql("update safuseroption set value='1' where name='AddPdf'")
-            h.Sql("insert into sdconsignmd values (13, 'S-13', '2026-12-06', 2, 1, 40.00)")
-            Assert.Contains("Data successfully sent", h.Run("FitekInvExp", "SDConsignmD", "11,13"))
-            Assert.Equal(2, h.Held("fitek", "sale").Length)
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub FitekInvImpImportsEveryWaitingBatchAndReportsTheIds()
         Using h As New Harness()
             For i As Integer = 1 To 3
