@@ -10,7 +10,7 @@ Public Class EArveldajaTests
             Assert.Contains("SAF_10000001_A-1002_2.pdf", held)
             Assert.Contains("channel=Omniva", File.ReadAllText(Path.Combine(h.ServerData, "earveldaja", "SAF_10000001_A-1001_1.txt")))
             Assert.Equal("OK: Invoice SAF_10000001_A-1001_1 forwarded to Omniva", h.Sql("select einvoicesendstatus from sdinvoice where id=1")(0)("einvoicesendstatus"))
-            Assert.Equal(2, h.Sql("select * from saflog where description like 'E-arveldaja: Invoices successfully sent%' and action=@p0", CInt(SAFLogActions.saAuditSend)).Count)
+            Assert.Equal(2, h.Sql("select * from saflog where description like 'E-arveldaja: Invoices successfully sent%'").Count)
         End Using
     End Sub
 

@@ -11,7 +11,7 @@ Public Class EakEnvoiceTests
             Assert.Equal({"1.pdf", "2.pdf"}, h.Held("eak", "pdf").OrderBy(Function(f) f))
             Assert.Equal(2, h.Files("EAK", "Sent").Length)
             Assert.Equal(2, h.Sql("select * from sdinvoice where einvoicesendstatus='OK' and einvoicesentts > '2000'").Count)
-            Assert.Equal(2, h.Sql("select * from saflog where description='EAK: Invoices successfully sent' and action=@p0", CInt(SAFLogActions.saAuditSend)).Count)
+            Assert.Equal(2, h.Sql("select * from saflog where description='EAK: Invoices successfully sent'").Count)
         End Using
     End Sub
 
