@@ -189,26 +189,18 @@ CHYBA:
     Private Function SavePDF(Filename As String, FileContent As String) As Boolean
         Dim bytes As Byte()
 
-        Dim tVal As Integer = 1
 
         Dim rootNode As XmlNode
         Dim mXMLDOC As New XmlDocument
 
-        tVal = 2
         Try
-            tVal = 3
             mXMLDOC.LoadXml(FileContent)
-            tVal = 4
             rootNode = mXMLDOC.SelectSingleNode("//InvoiceAttachment")
-            tVal = 5
             bytes = Convert.FromBase64String(rootNode.InnerText)
-            tVal = 6
             Bin2File(Filename, bytes, ReadMode.RD_MODE_CREATE)
-            tVal = 7
             SavePDF = True
 
         Catch
-            tVal = 9
             SavePDF = False
         End Try
     End Function

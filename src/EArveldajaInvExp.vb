@@ -512,42 +512,22 @@ XFinish:
 
     Public Shared Sub ReadEArveldajaOption(pConnect As SAFTypeLibNET.ISAFConnect, ByRef outValue As String, ByRef outState As ContractStateEnum, ByRef outRegNo As String, ByRef outDate As String)
         Dim param() As String = {}
-        Dim mark As String = ""
-        Dim sPos As Integer = 1
 
         Try
-            sPos = 2
             outValue = Convert.ToString(pConnect.GetOption(0, "Owner", "EArveldajaContract", "", False))
-            sPos = 3
             outState = ContractStateEnum.Missing
-            sPos = 4
             If outValue.Contains("#") Then
-                sPos = 5
                 param = Split(outValue, "#")
-                sPos = 6
                 outRegNo = param(0)
-                sPos = 7
                 outDate = param(1)
-                sPos = 8
                 If param(2) = "1" Then
-                    sPos = 9
                     outState = ContractStateEnum.Created
-                    sPos = 10
                 ElseIf param(2) = "0" Then
-                    sPos = 11
                     outState = ContractStateEnum.Terminated
-                    sPos = 12
-                Else
-                    sPos = 13
                 End If
-                sPos = 14
-            Else
-                sPos = 15
             End If
-            sPos = 16
 
         Catch ex As Exception
-            sPos = 17
             Throw
         End Try
     End Sub

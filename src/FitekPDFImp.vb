@@ -200,35 +200,23 @@ Imports Mellaria.SAF.SAFFitekProxy
     ''' </summary>
     Private Function SavePDF(ByVal Filename As String, ByVal FileContent As String, Optional ByVal pType As eAttachmentTypes = eAttachmentTypes.PDF) As Boolean
 
-        Dim X As Integer = 1
         Dim mBinContent() As Byte
         Dim xmlDoc As New System.Xml.XmlDocument()
         Dim mNode As System.Xml.XmlNode
         Dim nodes As System.Xml.XmlNodeList
-        X = 2
         Try
-            X = 3
             xmlDoc.LoadXml(FileContent)
-            X = 4
             ' The path is relative to the document, so the root element must be named Attachments.
             nodes = xmlDoc.SelectNodes("Attachments/attachment")
-            X = 5
             For Each mNode In nodes
-                X = 6
                 If pType <> eAttachmentTypes.PDF OrElse mNode.Attributes("type").InnerText = "pdf" Then
-                    X = 7
                     mBinContent = System.Convert.FromBase64String(mNode.InnerText)
-                    X = 8
                     Bin2File(Filename, mBinContent)
-                    X = 9
                     Return True
                 End If
-                X = 11
             Next
-            X = 12
 
         Catch
-            X = 13
             Return False
         End Try
 

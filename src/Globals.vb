@@ -64,71 +64,45 @@ Module Globals
     ''' returned.
     ''' </summary>
     Function LoadXML(ByRef mFileName As String, Optional pOperator As String = "") As String
-        Dim X As Integer = 1
         LoadXML = ""
-        X = 2
         Dim xmlDoc As New XmlDocument()
-        X = 3
         Try
-            X = 4
             xmlDoc.Load(mFileName)
-            X = 5
             If pOperator = "Envoice" Then
 
-                X = 6
                 LoadXML = xmlDoc.DocumentElement.InnerXml
-                X = 7
             Else
 
-                X = 8
                 LoadXML = xmlDoc.DocumentElement.OuterXml
-                X = 9
             End If
-            X = 10
 
         Catch
-            X = 11
             WriteLog("XML file load failed. File:" & mFileName)
-            X = 12
         End Try
     End Function
     Function SaveXML(ByRef mFileName As String, ByRef XMLSource As String) As Boolean
-        Dim X As Integer = 1
         Dim xmlDoc As New XmlDocument()
         Dim pi As XmlNode
-        X = 2
         xmlDoc.PreserveWhitespace = True
 
         SaveXML = False
 
-        X = 3
         ' Removes the service's default namespace declaration, including its leading space.
         ' XMLSource is ByRef, so the caller's string changes too.
         XMLSource = Replace(XMLSource, " xmlns=""http://e-arvetekeskus.eu/erp""", "", 1, -1, CompareMethod.Text)
-        X = 4
         Try
-            X = 5
             xmlDoc.LoadXml(XMLSource)
-            X = 6
             pi = xmlDoc.CreateProcessingInstruction("xml", "version='1.0' encoding='UTF-8'")
-            X = 7
             xmlDoc.AppendChild(pi)
-            X = 8
             ' Moves the declaration ahead of the root element, since it must be the first node.
             xmlDoc.InsertBefore(pi, xmlDoc.FirstChild)
-            X = 9
             pi = Nothing
-            X = 10
             xmlDoc.Save(mFileName)
-            X = 11
             SaveXML = True
-            X = 12
             Return True
 
         Catch
-            X = 14
             WriteLog("XML source load failed.")
-            X = 15
             Return False
         End Try
     End Function

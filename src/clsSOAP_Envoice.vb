@@ -83,124 +83,77 @@ Friend Class clsSOAP_Envoice
     ''' an exception message.
     ''' </summary>
     Private Function SendRequest(sXMLRequest As String) As Boolean
-        Const PROC_NAME As String = "SendRequest"
-        Dim iStep As Integer = 1
         ' Create a request using a URL that can receive a post.
         Dim request As System.Net.HttpWebRequest = System.Net.WebRequest.CreateHttp(URL)
-        iStep = 2
         request.Headers.Add("SOAP:Action")
-        iStep = 3
         request.ContentType = "text/xml;charset=""UTF-8"""
-        iStep = 4
         request.Accept = "text/xml"
-        iStep = 5
         request.Method = "POST"
         request.Timeout = HTTP_TIMEOUT
-        iStep = 6
         Dim xmlDoc As New XmlDocument()
-        iStep = 7
         Try
-            iStep = 8
             ' Parsing first rejects a malformed request before any connection is opened, and
             ' mResult then holds the parser message. Every value concatenated into a request
             ' body, including AuthPhrase, ids and fragments, must already be XML-escaped for
             ' this to pass.
             xmlDoc.LoadXml(sXMLRequest)
-            iStep = 9
         Catch ex As Exception
-            iStep = 10
             mResult = ex.Message
-            iStep = 11
             SendRequest = False
             Exit Function
         End Try
-        iStep = 13
         ' GetRequestStream sits inside the Try, so connection failures here give a False result
         ' with mResult set, as a failed response does.
         Try
             Using stream As System.IO.Stream = request.GetRequestStream()
-                iStep = 14
                 ' Saving writes UTF-8 as declared in the envelope header, matching the charset in
                 ' ContentType.
                 xmlDoc.Save(stream)
-                iStep = 15
                 stream.Close()
-                iStep = 16
             End Using
-            iStep = 17
             ' At this point we have a SOAP request wrapped in a XML document.
 
-            iStep = 18
             ' Setting this before the call makes every catch branch below leave the result
             ' False.
             SendRequest = False
-            iStep = 19
             ' A non-success HTTP status raises WebException, and its response body is read
             ' below.
             Dim response As System.Net.HttpWebResponse = request.GetResponse()
-            iStep = 20
             Using reader As New System.IO.StreamReader(response.GetResponseStream())
-                iStep = 21
                 mResult = reader.ReadToEnd()
-                iStep = 22
                 reader.Close()
-                iStep = 23
             End Using
-            iStep = 24
             response.Close()
-            iStep = 25
             SendRequest = True
-            iStep = 26
         Catch exWeb As System.Net.WebException
-            iStep = 27
             If exWeb.Response Is Nothing Then
                 mResult = exWeb.Message
             Else
                 Using reader As New System.IO.StreamReader(exWeb.Response.GetResponseStream())
-                    iStep = 28
                     mResult = reader.ReadToEnd()
-                    iStep = 29
                     reader.Close()
-                    iStep = 30
                 End Using
             End If
-            iStep = 31
             Dim xmlFaultDoc As XmlDocument = New XmlDocument()
-            iStep = 32
             Try
-                iStep = 33
                 xmlFaultDoc.LoadXml(mResult)
                 ' A SOAP 1.1 faultstring is unqualified, so no namespace manager is needed.
                 ' When the body is a fault, Result becomes just the fault text. When the body
                 ' is not XML, Result keeps the raw body.
                 Dim xmlNodeList As XmlNodeList = xmlFaultDoc.SelectNodes("//faultstring")
-                iStep = 34
                 If xmlNodeList.Count > 0 Then
-                    iStep = 35
                     mResult = xmlNodeList(0).InnerXml
-                    iStep = 36
                 End If
-                iStep = 37
             Catch
-                iStep = 38
             End Try
-            iStep = 39
         Catch exProt As System.Net.ProtocolViolationException
-            iStep = 40
             mResult = exProt.Message
-            iStep = 41
         Catch exOper As System.InvalidOperationException
-            iStep = 42
             mResult = exOper.Message
-            iStep = 43
         Catch exNotSupported As System.NotSupportedException
-            iStep = 44
             mResult = exNotSupported.Message
-            iStep = 45
         Catch ex As Exception
-            iStep = 46
             mResult = ex.Message
-            iStep = 47
         End Try
 
     End Function
@@ -326,7 +279,6 @@ Friend Class clsSOAP_Envoice
     ''' on success, comes back as the first E_Invoice element.
     ''' </summary>
     Public Function ReceiveSaleInvoices(ByRef mBody As String, ByVal EAKFormat As String) As Boolean Implements SOAPInterface.ReceiveSaleInvoices
-        Const PROC_NAME As String = "ReceiveSaleInvoices"
         Dim strxmlFormat As String
         Dim strBody As String
         Dim bSuccess As Boolean
@@ -337,116 +289,76 @@ Friend Class clsSOAP_Envoice
         Dim xmlNamespaceManager As XmlNamespaceManager
         Dim xmlNode As XmlNode
 
-        Dim iStep As Integer = 1
         ' An empty EAKFormat asks for AXAPTA and "1.2" asks for E_INV_1_2. Any other value
         ' sends no format attribute, leaving the choice to the service.
         If EAKFormat = "" Then
-            iStep = 2
             strxmlFormat = "format=""AXAPTA"""
-            iStep = 3
         ElseIf EAKFormat = "1.2" Then
-            iStep = 4
             strxmlFormat = "format=""E_INV_1_2"""
-            iStep = 5
         Else
-            iStep = 6
             strxmlFormat = ""
-            iStep = 7
         End If
 
-        iStep = 8
         ' Since is sent in day-month-year order with a 24-hour time, where NN in the VB6
         ' pattern means minutes.
         strBody = strBody & "<erp:SaleInvoiceExportRequest since=""" & Vb6Format(Since, "DD-MM-YYYY HH:NN:SS") & """ " & strxmlFormat & " authPhrase=""" & AuthPhrase & """>" + mBody
-        iStep = 9
         strBody = strBody + "</erp:SaleInvoiceExportRequest></soap:Body></soap:Envelope>"
 
-        iStep = 10
         bSuccess = False
-        iStep = 11
         If SendRequest(strBody) = True Then
-            iStep = 12
             bSuccess = True
-            iStep = 13
             Globals.WriteLog("SOAP ack OK", True)
-            iStep = 14
             xmlDoc = New XmlDocument()
-            iStep = 15
             Try
-                iStep = 16
                 xmlDoc.LoadXml(mResult)
-                iStep = 17
                 xmlNamespaceManager = New XmlNamespaceManager(xmlDoc.NameTable)
-                iStep = 18
                 xmlNamespaceManager.AddNamespace("SOAP:ENV", "http://schemas.xmlsoap.org/soap/envelope/")
-                iStep = 19
                 xmlNamespaceManager.AddNamespace("erp", "http://envoice.ee/api")
                 xmlNode = xmlDoc.SelectSingleNode("//erp:SaleInvoiceExportResponse", xmlNamespaceManager)
-                iStep = 20
                 If Not xmlNode Is Nothing Then
-                    iStep = 21
                     ' LastTS and LastDocument are set before the E_Invoice check, so they
                     ' change even when the call then returns False.
                     mLastTS = xmlNode.Attributes.GetNamedItem("latestChange").Value
-                    iStep = 22
                     ' Under Option Compare Text this comparison ignores case, so "yes" also
                     ' marks the last batch. A missing includesLatest or latestChange attribute
                     ' makes GetNamedItem return Nothing. The resulting exception is caught
                     ' below and turns the call into a failure.
                     bLastDocument = (xmlNode.Attributes.GetNamedItem("includesLatest").Value = "YES")
-                    iStep = 23
                 Else
-                    iStep = 24
                     bSuccess = False
-                    iStep = 25
                     ' Returning here skips the E_Invoice lookup and leaves LastTS and
                     ' LastDocument as the previous call set them.
                     Globals.WriteLog("RpcStruct basename is not SaleInvoiceExportResponse", False)
-                    iStep = 26
                     ReceiveSaleInvoices = False
                     Exit Function
                 End If
-                iStep = 28
                 ' Only the first E_Invoice in the response is returned. On any failure mBody
                 ' keeps the request fragment that was passed in.
                 xmlNode = xmlDoc.SelectSingleNode("//erp:E_Invoice", xmlNamespaceManager)
-                iStep = 29
                 If Not xmlNode Is Nothing Then
-                    iStep = 30
                     mBody = xmlNode.OuterXml
-                    iStep = 31
                     ' This removes the default namespace declaration by exact text match, so
                     ' the returned element reads without the service namespace. A declaration
                     ' written with other quoting or spacing stays in place.
                     mBody = Replace(mBody, "xmlns=""http://envoice.ee/api""", "")
-                    iStep = 32
                 Else
-                    iStep = 33
                     bSuccess = False
-                    iStep = 34
                     Globals.WriteLog("RpcResult basename is not E_Invoice", False)
-                    iStep = 35
                 End If
 
-                iStep = 36
 
 
             Catch ex As Exception
-                iStep = 37
                 Globals.WriteLog("Exception occured:" & ex.Message, False)
-                iStep = 38
                 bSuccess = False
-                iStep = 39
             End Try
 
         End If
-        iStep = 40
 
 
         ReceiveSaleInvoices = bSuccess
     End Function
     Public Function ReceiveInvoices(ByRef mBody As String, ByVal EAKFormat As String) As Boolean Implements SOAPInterface.ReceiveInvoices
-        Const PROC_NAME As String = "ReceiveInvoices"
         Dim strxmlFormat As String
         Dim strBody As String
         Dim bSuccess As Boolean
@@ -457,97 +369,58 @@ Friend Class clsSOAP_Envoice
         Dim xmlNamespaceManager As XmlNamespaceManager
         Dim xmlNode As XmlNode
 
-        Dim iStep As Integer = 1
         If EAKFormat = "" Then
-            iStep = 2
             strxmlFormat = "format=""AXAPTA"""
-            iStep = 3
         ElseIf EAKFormat = "1.2" Then
-            iStep = 4
             strxmlFormat = "format=""E_INV_1_2"""
-            iStep = 5
         Else
-            iStep = 6
             strxmlFormat = ""
-            iStep = 7
         End If
 
-        iStep = 8
         ' The format choice and the since layout match ReceiveSaleInvoices; only the request
         ' and response element names differ.
         strBody = strBody & "<erp:BuyInvoiceExportRequest since=""" & Vb6Format(Since, "DD-MM-YYYY HH:NN:SS") & """ " & strxmlFormat & " authPhrase=""" & AuthPhrase & """>" + mBody
-        iStep = 9
         strBody = strBody + "</erp:BuyInvoiceExportRequest></soap:Body></soap:Envelope>"
 
-        iStep = 10
         bSuccess = False
-        iStep = 11
         If SendRequest(strBody) = True Then
-            iStep = 12
             bSuccess = True
-            iStep = 13
             Globals.WriteLog("SOAP ack OK", True)
-            iStep = 14
             xmlDoc = New XmlDocument()
-            iStep = 15
             Try
-                iStep = 16
                 xmlDoc.LoadXml(mResult)
-                iStep = 17
                 xmlNamespaceManager = New XmlNamespaceManager(xmlDoc.NameTable)
-                iStep = 18
                 xmlNamespaceManager.AddNamespace("SOAP:ENV", "http://schemas.xmlsoap.org/soap/envelope/")
-                iStep = 19
                 xmlNamespaceManager.AddNamespace("erp", "http://envoice.ee/api")
                 xmlNode = xmlDoc.SelectSingleNode("//erp:BuyInvoiceExportResponse", xmlNamespaceManager)
-                iStep = 20
                 If Not xmlNode Is Nothing Then
-                    iStep = 21
                     ' As in ReceiveSaleInvoices, LastTS and LastDocument change even if no
                     ' E_Invoice follows.
                     mLastTS = xmlNode.Attributes.GetNamedItem("latestChange").Value
-                    iStep = 22
                     bLastDocument = (xmlNode.Attributes.GetNamedItem("includesLatest").Value = "YES")
-                    iStep = 23
                 Else
-                    iStep = 24
                     bSuccess = False
-                    iStep = 25
                     Globals.WriteLog("RpcStruct basename is not BuyInvoiceExportResponse", False)
-                    iStep = 26
                     ReceiveInvoices = False
                     Exit Function
                 End If
-                iStep = 28
                 xmlNode = xmlDoc.SelectSingleNode("//erp:E_Invoice", xmlNamespaceManager)
-                iStep = 29
                 If Not xmlNode Is Nothing Then
-                    iStep = 30
                     mBody = xmlNode.OuterXml
-                    iStep = 31
                     mBody = Replace(mBody, "xmlns=""http://envoice.ee/api""", "")
-                    iStep = 32
                 Else
-                    iStep = 33
                     bSuccess = False
-                    iStep = 34
                     Globals.WriteLog("RpcResult basename is not E_Invoice", False)
-                    iStep = 35
                 End If
 
-                iStep = 36
 
 
             Catch ex As Exception
-                iStep = 37
                 Globals.WriteLog("Exception occured:" & ex.Message, False)
-                iStep = 38
                 bSuccess = False
-                iStep = 39
             End Try
 
         End If
-        iStep = 40
 
 
         ReceiveInvoices = bSuccess
@@ -558,7 +431,6 @@ Friend Class clsSOAP_Envoice
     ''' day-first form of the invoice exports.
     ''' </summary>
     Public Function ReceiveCostReports(ByRef mBody As String) As Boolean Implements SOAPInterface.ReceiveCostReports
-        Const PROC_NAME As String = "ReceiveCostReports"
         Dim strxmlFormat As String
         Dim strDay As String
         Dim strMonth As String
@@ -575,15 +447,12 @@ Friend Class clsSOAP_Envoice
         Dim xmlNamespaceManager As XmlNamespaceManager
         Dim xmlNode As XmlNode
 
-        Dim iStep As Integer = 1
 
         ' Since is rewritten in place, so the trimmed value stays on the property after this
         ' call. A value shaped like "DD-MM-YYYY HH:NN:SS.fff+zz:zz" loses everything from the
         ' first dot. A dot without a plus sign is kept.
         If InStr(Since, ".") > 0 AndAlso InStr(Since, "+") > 0 Then
-            iStep = 2
             Since = Left(Since, InStr(Since, ".") - 1)
-            iStep = 3
         End If
         ' These positions assume Since starts with a two-digit day, a two-digit month and a
         ' four-digit year, each separated by one character. The request then carries
@@ -594,84 +463,52 @@ Friend Class clsSOAP_Envoice
         strYear = Mid(Since, 7, 4)
         strHour = Vb6Format(Since, "HH:NN:SS")
 
-        iStep = 4
         strBody = strBody & "<erp:CostReportExportRequest since=""" & strYear & "-" & strMonth & "-" & strDay & "T" & strHour & """ " & strxmlFormat & " authPhrase=""" & AuthPhrase & """>" + mBody
-        iStep = 5
         strBody = strBody + "</erp:CostReportExportRequest></soap:Body></soap:Envelope>"
 
-        iStep = 6
         bSuccess = False
-        iStep = 7
         If SendRequest(strBody) = True Then
-            iStep = 8
             bSuccess = True
-            iStep = 9
             Globals.WriteLog("SOAP ack OK", True)
-            iStep = 10
             xmlDoc = New XmlDocument()
-            iStep = 11
             Try
-                iStep = 12
                 xmlDoc.LoadXml(mResult)
-                iStep = 13
                 xmlNamespaceManager = New XmlNamespaceManager(xmlDoc.NameTable)
-                iStep = 14
                 xmlNamespaceManager.AddNamespace("SOAP:ENV", "http://schemas.xmlsoap.org/soap/envelope/")
-                iStep = 15
                 xmlNamespaceManager.AddNamespace("erp", "http://envoice.ee/api")
                 xmlNode = xmlDoc.SelectSingleNode("//erp:CostReportExportResponse", xmlNamespaceManager)
-                iStep = 16
                 If Not xmlNode Is Nothing Then
-                    iStep = 17
                     ' This is updated before the E_CostReport check, so it changes even when
                     ' the call then fails.
                     mLastTS = xmlNode.Attributes.GetNamedItem("latestChange").Value
-                    iStep = 18
                     bLastDocument = (xmlNode.Attributes.GetNamedItem("includesLatest").Value = "YES")
-                    iStep = 19
                 Else
-                    iStep = 20
                     bSuccess = False
-                    iStep = 21
                     Globals.WriteLog("RpcStruct basename is not CostReportExportResponse", False)
-                    iStep = 22
                     ReceiveCostReports = False
                     Exit Function
                 End If
-                iStep = 24
                 ' An unprefixed XPath name matches only elements in no namespace, so
                 ' E_CostReport is found only when the service sends it unqualified.
                 xmlNode = xmlDoc.SelectSingleNode("//E_CostReport", xmlNamespaceManager)
-                iStep = 25
                 If Not xmlNode Is Nothing Then
-                    iStep = 26
                     mBody = xmlNode.OuterXml
-                    iStep = 27
                 Else
-                    iStep = 28
                     bSuccess = False
-                    iStep = 29
                     Globals.WriteLog("RpcResult basename is not E_CostReport", False)
-                    iStep = 30
                     ' This replaces the server response text, so Result no longer holds the
                     ' raw XML after this branch.
                     mResult = "No invoices to return"
-                    iStep = 31
                 End If
 
-                iStep = 32
 
 
             Catch ex As Exception
-                iStep = 33
                 Globals.WriteLog("Exception occured:" & ex.Message, False)
-                iStep = 34
                 bSuccess = False
-                iStep = 35
             End Try
 
         End If
-        iStep = 36
 
 
         ReceiveCostReports = bSuccess
@@ -682,7 +519,6 @@ Friend Class clsSOAP_Envoice
     ''' Downloads the attachment element for one invoice into mBody.
     ''' </summary>
     Public Function GetPDF(ByRef mBody As String, InvoiceID As String) As Boolean Implements SOAPInterface.GetPDF
-        Const PROC_NAME As String = "GetPDF"
         Dim strBody As String
         Dim bSuccess As Boolean
 
@@ -692,80 +528,50 @@ Friend Class clsSOAP_Envoice
 
         strBody = CreateSOAPHeader()
 
-        Dim iStep As Integer = 1
 
 
         ' Asks only for the invoice itself, starting at the first attachment. InvoiceID is
         ' inserted unchanged as element text.
         strBody = strBody & "<erp:InvoiceAttachmentRequest onlyInvoice=""YES"" startIndex=""1"" authPhrase=""" & AuthPhrase & """>"
-        iStep = 2
         strBody = strBody & "<erp:invoiceId>" & InvoiceID & "</erp:invoiceId>"
-        iStep = 3
         strBody = strBody + "</erp:InvoiceAttachmentRequest></soap:Body></soap:Envelope>"
 
-        iStep = 4
         bSuccess = False
-        iStep = 5
         If SendRequest(strBody) = True Then
-            iStep = 6
             bSuccess = True
-            iStep = 7
             Globals.WriteLog("SOAP ack OK", True)
-            iStep = 8
             xmlDoc = New XmlDocument()
-            iStep = 9
             Try
-                iStep = 10
                 xmlDoc.LoadXml(mResult)
-                iStep = 11
                 xmlNamespaceManager = New XmlNamespaceManager(xmlDoc.NameTable)
-                iStep = 12
                 xmlNamespaceManager.AddNamespace("SOAP:ENV", "http://schemas.xmlsoap.org/soap/envelope/")
-                iStep = 13
                 xmlNamespaceManager.AddNamespace("erp", "http://envoice.ee/api")
                 ' By the same rule, InvoiceAttachment must be in no namespace to be found.
                 ' mBody receives the whole element markup, not decoded file content.
                 xmlNode = xmlDoc.SelectSingleNode("//InvoiceAttachment", xmlNamespaceManager)
-                iStep = 14
                 If Not xmlNode Is Nothing Then
-                    iStep = 15
                 Else
-                    iStep = 16
                     bSuccess = False
-                    iStep = 17
                     Globals.WriteLog("RpcStruct basename is not InvoiceAttachment", False)
-                    iStep = 18
                     GetPDF = False
                     Exit Function
                 End If
-                iStep = 20
                 xmlNode = xmlDoc.SelectSingleNode("//InvoiceAttachment", xmlNamespaceManager)
-                iStep = 21
                 If Not xmlNode Is Nothing Then
-                    iStep = 22
                     mBody = xmlNode.OuterXml
-                    iStep = 23
                 Else
-                    iStep = 24
                     bSuccess = False
-                    iStep = 25
                     Globals.WriteLog("RpcResult basename is not InvoiceAttachment", False)
-                    iStep = 26
                 End If
 
-                iStep = 27
 
 
             Catch ex As Exception
-                iStep = 28
                 Globals.WriteLog("Exception occured:" & ex.Message, False)
-                iStep = 29
                 bSuccess = False
-                iStep = 30
             End Try
 
         End If
-        iStep = 31
 
         GetPDF = bSuccess
     End Function
