@@ -43,7 +43,7 @@ Imports System.Xml
     '#######################################################################################
     Private ReadOnly Property ISAFImportExportNET_ImportFileMask As String Implements ISAFImportExportNET.ImportFileMask
         Get
-            ISAFImportExportNET_ImportFileMask = SStr(str_ErrImportNotSupported, "", "")
+            ISAFImportExportNET_ImportFileMask = SStr(strFileMask, "", "")
 
         End Get
     End Property
@@ -250,7 +250,7 @@ ErrEndOfFunction:
                 ' When the error text contains this service message, a different message is shown
                 ' that includes the since timestamp.
                 If InStr(1, mErrText, "No invoices to return") > 0 Then
-                    mCallback.MsgBox(124, SStr(str_ErrAuthenticationFailed, SinceTS) & vbNewLine & Err.Description, CType(48, SAFMsgBoxStyle), "", "", 0)
+                    mCallback.MsgBox(124, SStr(str_NoInvoicesToReturn, SinceTS) & vbNewLine & Err.Description, CType(48, SAFMsgBoxStyle), "", "", 0)
                 Else
                     mCallback.MsgBox(124, mErrText & vbNewLine & Err.Description, CType(48, SAFMsgBoxStyle), "", "", 0)
                 End If

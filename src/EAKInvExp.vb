@@ -49,7 +49,7 @@ Public Class EAKInvExp
         mProperties = CreateParams()
 
         ParamsValue(mProperties, "NeedLicense") = SAFServerAttributeEnum.SAF_NeedLicense
-        ParamsValue(mProperties, "FileMask") = SStr(safStrings.str_ExpFileMask, "", "")
+        ParamsValue(mProperties, "FileMask") = SStr(safStrings.strFileMask, "", "")
         ParamsValue(mProperties, "NoFileDialog") = True
         ParamsValue(mProperties, "NeedDefaultReportID") = True
     End Sub

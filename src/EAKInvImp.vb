@@ -39,7 +39,7 @@ Public Class EAKInvImp
 
     Private ReadOnly Property IISAFImportExportNET_ImportFileMask As String Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ImportFileMask
         Get
-            IISAFImportExportNET_ImportFileMask = SStr(3, "", "")
+            IISAFImportExportNET_ImportFileMask = SStr(UIStrings.safStrings.strFileMask, "", "")
         End Get
     End Property
 
@@ -351,7 +351,7 @@ CHYBA:
                 ' A "No invoices to return" error is shown as information together with the
                 ' timestamp used, rather than as an error.
                 If InStr(1, mErrText, "No invoices to return") > 0 Then
-                    mCallback.MsgBox(124, SStr(24, mLastdate) & vbNewLine & Err.Description, SAFTypeLibNET.SAFMsgBoxStyle.SMSGBOX_ICONINFORMATION)
+                    mCallback.MsgBox(124, SStr(UIStrings.safStrings.str_NoInvoicesToReturn, mLastdate) & vbNewLine & Err.Description, SAFTypeLibNET.SAFMsgBoxStyle.SMSGBOX_ICONINFORMATION)
                 Else
                     mCallback.MsgBox(124, mErrText & vbNewLine & Err.Description, SAFTypeLibNET.SAFMsgBoxStyle.SMSGBOX_ICONERROR)
                 End If

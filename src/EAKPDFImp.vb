@@ -29,7 +29,7 @@ Public Class EAKPDFImp
 
     Private ReadOnly Property IISAFImportExportNET_ImportFileMask As String Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ImportFileMask
         Get
-            IISAFImportExportNET_ImportFileMask = SStr(3, "", "")
+            IISAFImportExportNET_ImportFileMask = SStr(UIStrings.safStrings.strFileMask, "", "")
         End Get
     End Property
 

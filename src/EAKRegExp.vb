@@ -55,7 +55,7 @@ Public Class EAKRegExp
     Private Sub Class_Initialize_Renamed()
         mProperties = CreateParams()
         ParamsValue(mProperties, "NeedLicense") = SAFServerAttributeEnum.NeedLicense
-        ParamsValue(mProperties, "FileMask") = SStr(safStrings.str_FileFilterXML, "", "")
+        ParamsValue(mProperties, "FileMask") = SStr(safStrings.strFileMask, "", "")
         ParamsValue(mProperties, "NoFileDialog") = True
     End Sub
 
@@ -312,10 +312,10 @@ Err_:
 
         If mErrText = "" And objErrInfo = "" Then
             If Not mCallback Is Nothing Then
-                mCallback.Notify(safStrings.str_Exp_Name, (enuSAFNotifies.SAFNTF_COMPLETE), "", Nothing)
+                mCallback.Notify(124, (enuSAFNotifies.SAFNTF_COMPLETE), "", Nothing)
                 If ExternalOperation Then
                 Else
-                    mCallback.MsgBox(safStrings.str_Exp_Name, SStr(safStrings.str_ExportOK), SAFMsgBoxStyle.smsgOKOnly, "", "", 0)
+                    mCallback.MsgBox(124, SStr(safStrings.str_ExportOK), SAFMsgBoxStyle.smsgOKOnly, "", "", 0)
                 End If
             End If
         Else
@@ -325,8 +325,8 @@ Err_:
             mErrText = Replace(mErrText, vbLf, vbCrLf)
             mErrText = Replace(mErrText, Chr(255), vbCrLf)
             If Not mCallback Is Nothing Then
-                mCallback.Notify(safStrings.str_Exp_Name, (enuSAFNotifies.SAFNTF_COMPLETE), " ", Nothing)
-                mCallback.MsgBox(safStrings.str_Exp_Name, mErrText & vbCrLf & objErrInfo, (SAFMsgBoxStyle.smsgError), "", "", 0)
+                mCallback.Notify(124, (enuSAFNotifies.SAFNTF_COMPLETE), " ", Nothing)
+                mCallback.MsgBox(124, mErrText & vbCrLf & objErrInfo, (SAFMsgBoxStyle.smsgError), "", "", 0)
                 ' The log is written only when a callback is present.
                 WriteLog(mErrText & If(objErrInfo <> "", vbCrLf & objErrInfo, ""), False)
             End If

@@ -43,7 +43,7 @@ Public Class EAKSaleInvImp
 
   Friend ReadOnly Property ImportFileMask() As String Implements ISAFImportExportNET.ImportFileMask
       Get
-         ImportFileMask = SStr(safStrings.str_SAFXML, "", "")
+         ImportFileMask = SStr(safStrings.strFileMask, "", "")
       End Get
   End Property
 
@@ -361,20 +361,20 @@ On Error Resume Next
     End If
     If mErrText = "" Then
       If Not mCallback Is Nothing Then
-        mCallback.Notify(safStrings.str_Processed, SAFNotifyShow)
+        mCallback.Notify(124, SAFNotifyShow)
         If bError Then
         Else
         End If
       End If
     Else
       If Not mCallback Is Nothing Then
-        mCallback.Notify(safStrings.str_Processed, SAFNotifyShow, " ")
+        mCallback.Notify(124, SAFNotifyShow, " ")
             ' The operator's "No invoices to return" is reported as having no new invoices since
             ' sLastDate.
             If InStr(1, mErrText, "No invoices to return", vbTextCompare) > 0 Then
-                mCallback.MsgBox(safStrings.str_Unknown, SStr(safStrings.str_NoEInvoicesSince, sLastDate) & vbCrLf & Err.Description, SAFMsgBoxStyle.saExclamation)
+                mCallback.MsgBox(124, SStr(safStrings.str_NoInvoicesToReturn, sLastDate) & vbCrLf & Err.Description, SAFMsgBoxStyle.saExclamation)
             Else
-                mCallback.MsgBox(safStrings.str_Unknown, mErrText & vbCrLf & Err.Description, SAFMsgBoxStyle.saExclamation)
+                mCallback.MsgBox(124, mErrText & vbCrLf & Err.Description, SAFMsgBoxStyle.saExclamation)
             End If
             WriteLog(mErrText & vbCrLf & Err.Description, False)
         End If

@@ -51,7 +51,7 @@ Public Class EArveldajaInvExp
         mProperties = CreateParams()
 
         ParamsValue(mProperties, "NeedLicense") = SAFTypeLibNET.SAFServerAttributeEnum.safLicenseRequest
-        ParamsValue(mProperties, "FileMask") = SStr(safStrings.str_ErrFileTypeMismatch, "PDF", "OB")
+        ParamsValue(mProperties, "FileMask") = SStr(safStrings.strFileMask, "PDF", "OB")
         ParamsValue(mProperties, "NoFileDialog") = True
         ParamsValue(mProperties, "NeedDefaultReportID") = True
     End Sub
@@ -267,7 +267,7 @@ Public Class EArveldajaInvExp
 
             If bankCode = "" Then
                 'No Channel id for selected partner
-                ErrText = partnerName & ": " & SStr(safStrings.str_eaNoChannel, channelID)
+                ErrText = partnerName & ": " & SStr(safStrings.str_eaWrongProviderCode, channelID)
                 mErrText = mErrText & vbCrLf & ErrText
                 XMLok = False
                 GoTo NextISAFObject

@@ -46,7 +46,7 @@ Public Class FitekInvExp
     Private Sub Class_Initialize_Renamed()
         mProperties = CreateParams()
         ParamsValue(mProperties, "NeedLicense") = SAFServerAttributeEnum.saNeedLicense
-        ParamsValue(mProperties, "FileMask") = SStr(str_FileMaskExpImpEAK, "", "")
+        ParamsValue(mProperties, "FileMask") = SStr(strFileMask, "", "")
         ParamsValue(mProperties, "NoFileDialog") = True
         ParamsValue(mProperties, "NeedDefaultReportID") = True
     End Sub

@@ -47,7 +47,7 @@ Public Class FitekInvImp
     End Property
     Private ReadOnly Property ImportFileMask() As String Implements ISAFImportExportNET.ImportFileMask
         Get
-            ImportFileMask = SStr(UIStrings.safStrings.str_XMLExportFileMask, "", "")
+            ImportFileMask = SStr(UIStrings.safStrings.strFileMask, "", "")
         End Get
     End Property
     Private Property Properties() As Mellaria.SAF.SAFParamsTypeLib.ISAFParams Implements ISAFImportExportNET.Properties

@@ -41,7 +41,7 @@ Imports Mellaria.SAF.SAFFitekProxy
 
     Private ReadOnly Property ISAFImportExportNET_ImportFileMask() As String Implements ISAFImportExportNET.ImportFileMask
         Get
-            ISAFImportExportNET_ImportFileMask = SStr(safStrings.str_SAFBankStatement_ImportFileMask, "", "")
+            ISAFImportExportNET_ImportFileMask = SStr(safStrings.strFileMask, "", "")
         End Get
     End Property
 

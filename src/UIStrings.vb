@@ -44,21 +44,6 @@ Module UIStrings
         str_eaRegNoMissing = 29
         str_eaInvoiceMissing = 30
         str_Last = 31
-        ' Names that callers use for the rows above, and the id the other plug-ins pass as 124.
-        str_ExpFileMask = strFileMask
-        str_FileFilterXML = strFileMask
-        str_SAFXML = strFileMask
-        str_FileMaskExpImpEAK = strFileMask
-        str_XMLExportFileMask = strFileMask
-        str_SAFBankStatement_ImportFileMask = strFileMask
-        str_ErrFileTypeMismatch = strFileMask
-        str_ErrImportNotSupported = strFileMask
-        str_ErrAuthenticationFailed = str_NoInvoicesToReturn
-        str_NoEInvoicesSince = str_NoInvoicesToReturn
-        str_eaNoChannel = str_eaWrongProviderCode
-        str_Exp_Name = 124
-        str_Processed = 124
-        str_Unknown = 124
     End Enum
 
     ''' <summary>
