@@ -236,7 +236,7 @@ ErrEndOfFunction:
 
         If mErrText = "" Then
             If mCallback IsNot Nothing Then
-                Call mCallback.Notify(124, CType(1, enuSAFNotifies), "", Nothing)
+                Call mCallback.Notify(124, enuSAFNotifies.SAF_StatusText, "", Nothing)
 
                 If ImportOK Then
                 Else
@@ -245,14 +245,14 @@ ErrEndOfFunction:
             End If
         Else
             If mCallback IsNot Nothing Then
-                Call mCallback.Notify(124, CType(1, enuSAFNotifies), " ", Nothing)
+                Call mCallback.Notify(124, enuSAFNotifies.SAF_StatusText, " ", Nothing)
 
                 ' When the error text contains this service message, a different message is shown
                 ' that includes the since timestamp.
                 If InStr(1, mErrText, "No invoices to return") > 0 Then
-                    mCallback.MsgBox(124, SStr(str_NoInvoicesToReturn, SinceTS) & vbNewLine & Err.Description, CType(48, SAFMsgBoxStyle), "", "", 0)
+                    mCallback.MsgBox(124, SStr(str_NoInvoicesToReturn, SinceTS) & vbNewLine & Err.Description, SAFMsgBoxStyle.SAF_MsgExclamation, "", "", 0)
                 Else
-                    mCallback.MsgBox(124, mErrText & vbNewLine & Err.Description, CType(48, SAFMsgBoxStyle), "", "", 0)
+                    mCallback.MsgBox(124, mErrText & vbNewLine & Err.Description, SAFMsgBoxStyle.SAF_MsgExclamation, "", "", 0)
                 End If
 
                 Call WriteLog(mErrText & vbNewLine & Err.Description, False)

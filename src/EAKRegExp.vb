@@ -312,7 +312,7 @@ Err_:
 
         If mErrText = "" And objErrInfo = "" Then
             If Not mCallback Is Nothing Then
-                mCallback.Notify(124, (enuSAFNotifies.SAFNTF_COMPLETE), "", Nothing)
+                mCallback.Notify(124, enuSAFNotifies.SAFNTF_COMPLETE, "", Nothing)
                 If ExternalOperation Then
                 Else
                     mCallback.MsgBox(124, SStr(safStrings.str_ExportOK), SAFMsgBoxStyle.smsgOKOnly, "", "", 0)
@@ -325,8 +325,8 @@ Err_:
             mErrText = Replace(mErrText, vbLf, vbCrLf)
             mErrText = Replace(mErrText, Chr(255), vbCrLf)
             If Not mCallback Is Nothing Then
-                mCallback.Notify(124, (enuSAFNotifies.SAFNTF_COMPLETE), " ", Nothing)
-                mCallback.MsgBox(124, mErrText & vbCrLf & objErrInfo, (SAFMsgBoxStyle.smsgError), "", "", 0)
+                mCallback.Notify(124, enuSAFNotifies.SAFNTF_COMPLETE, " ", Nothing)
+                mCallback.MsgBox(124, mErrText & vbCrLf & objErrInfo, SAFMsgBoxStyle.smsgError, "", "", 0)
                 ' The log is written only when a callback is present.
                 WriteLog(mErrText & If(objErrInfo <> "", vbCrLf & objErrInfo, ""), False)
             End If

@@ -475,11 +475,11 @@ XFinish:
 
         If mErrText = "" And errDescription = "" Then
             If Not mCallback Is Nothing Then
-                mCallback.Notify(124, 1, "", Nothing)
+                mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.SAF_StatusText, "", Nothing)
                 If uError Then
                     'If there is warning and no confirmation, do not display final message
                 Else
-                    mCallback.MsgBox(124, SStr(safStrings.str_ExportOK), 0, "", "", 0)
+                    mCallback.MsgBox(124, SStr(safStrings.str_ExportOK), SAFTypeLibNET.SAFMsgBoxStyle.SAF_MsgOKOnly, "", "", 0)
                 End If
             End If
         Else
@@ -487,8 +487,8 @@ XFinish:
             mErrText = Replace(mErrText, vbLf, vbCrLf)
             mErrText = Replace(mErrText, Chr(255), vbCrLf)
             If Not mCallback Is Nothing Then
-                mCallback.Notify(124, 1, " ", Nothing)
-                mCallback.MsgBox(124, mErrText & vbCrLf & errDescription, 48, "", "", 0)
+                mCallback.Notify(124, SAFTypeLibNET.enuSAFNotifies.SAF_StatusText, " ", Nothing)
+                mCallback.MsgBox(124, mErrText & vbCrLf & errDescription, SAFTypeLibNET.SAFMsgBoxStyle.SAF_MsgExclamation, "", "", 0)
                 WriteLog(mErrText & If(errDescription <> "", vbCrLf & errDescription, ""), False)
             End If
         End If
