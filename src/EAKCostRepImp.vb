@@ -84,8 +84,6 @@ Imports System.Xml
         Dim LastTSOptionName As String
         Dim SinceTS As String = ""
         Dim strNewTS As String
-        Dim ImportValues As Dictionary(Of String, String)
-        Dim ImportOK As Boolean
         Dim EInvoicePlugin As ISAFImportExportNET
         Dim Plugin As ISAFPluginNET
 
@@ -204,7 +202,6 @@ Imports System.Xml
 
             EInvoicePlugin = Nothing
             Plugin = Nothing
-            ImportValues = Nothing
             ' Another pass runs only when the service reports that more documents remain.
             If Not LastDocument Then
                 LastDocument = True
@@ -231,17 +228,11 @@ ErrEndOfFunction:
         If mErrText <> "" Then
             EInvoicePlugin = Nothing
             Plugin = Nothing
-            ImportValues = Nothing
         End If
 
         If mErrText = "" Then
             If mCallback IsNot Nothing Then
                 Call mCallback.Notify(124, enuSAFNotifies.SAF_StatusText, "", Nothing)
-
-                If ImportOK Then
-                Else
-                End If
-
             End If
         Else
             If mCallback IsNot Nothing Then

@@ -99,7 +99,6 @@ Public Class EAKSaleInvImp
     Dim eRecords() As Byte
     Dim eRecsText As String
     eRecsText = ""
-    Dim bError, bLastPage As Boolean
     Dim rsDocs As Object
     Dim cDoc As Object
     Dim oResult As Object
@@ -123,7 +122,6 @@ Public Class EAKSaleInvImp
     Dim SAFObject As ISAFObject
     Dim SAFDocObject As ISAFObject
 
-    Dim B64Coder As clsBase64Coder
     Dim sXML() As Byte
 
     Dim sLastIDs As String
@@ -157,7 +155,6 @@ Public Class EAKSaleInvImp
 
     mSAFConnect = SAFConnect
 
-    Dim dDetails As Dictionary(Of String, String)
     Dim oDAF As ISAFImportExportNET
     Dim daf As ISAFPluginNET
 
@@ -331,7 +328,6 @@ Public Class EAKSaleInvImp
         End If
         oDAF = Nothing
         daf = Nothing
-        dDetails = Nothing
         ' The loop keeps fetching batches until the operator reports the last document. Each batch
         ' starts from the timestamp returned by the one before it.
         If Not LastDocument = True Then
@@ -356,15 +352,11 @@ On Error Resume Next
     If mErrText <> "" Then
       oDAF = Nothing
       daf = Nothing
-      dDetails = Nothing
 
     End If
     If mErrText = "" Then
       If Not mCallback Is Nothing Then
         mCallback.Notify(124, SAFNotifyShow)
-        If bError Then
-        Else
-        End If
       End If
     Else
       If Not mCallback Is Nothing Then

@@ -463,9 +463,6 @@ NextISAFObject:
         End While
 
 XExit:
-        GoTo XFinish
-        Resume
-XFinish:
         ParamsValue(mProperties, "ExportedCount") = RecCount
 
         errDescription = Err.Description

@@ -14,7 +14,6 @@ Imports System.Runtime.InteropServices
 Imports Mellaria.SAF.ScriptProxy
 Imports Mellaria.SAF.VB6Helper.VB6Helper
 Imports Mellaria.SAF.ServFunctions.SAFServFunctions
-Imports Mellaria.SAF.EArveldaja.EArveldaja
 Imports System.Xml
 Imports System.IO
 
@@ -80,9 +79,7 @@ Public Class FitekInvExp
     End Property
 
     Private Function ISAFImportExportNET_SetOptions(SAFObject As ISAFObject, Selection As Object) As Boolean Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.SetOptions
-        Dim Result As Boolean
-        Result = True
-        Return Result
+        Return True
     End Function
 
     ''' <summary>

@@ -34,9 +34,7 @@ Class clsSOAP_EAK
 
     Property HttpTimeout() As Integer Implements SOAPInterface.HttpTimeout
         Get
-            Dim iRet As Integer
-            iRet = HTTP_TIMEOUT
-            HttpTimeout = iRet
+            Return HTTP_TIMEOUT
         End Get
         Set(value As Integer)
             ' Zero or negative values are ignored and the previous timeout stays.
@@ -48,17 +46,13 @@ Class clsSOAP_EAK
 
     ReadOnly Property LastDocument() As Boolean Implements SOAPInterface.LastDocument
         Get
-            Dim bRet As Boolean
-            bRet = bLastDocument
-            LastDocument = bRet
+            Return bLastDocument
         End Get
     End Property
 
     ReadOnly Property LastTS() As String Implements SOAPInterface.LastTS
         Get
-            Dim sRet As String
-            sRet = mLastTS
-            LastTS = sRet
+            Return mLastTS
         End Get
     End Property
 
@@ -68,11 +62,9 @@ Class clsSOAP_EAK
     ''' declared here.
     ''' </summary>
     Private Function CreateSOAPHeader() As String
-        Dim sRet As String
-        sRet = "<?xml version=""1.0"" encoding=""utf-8""?>" &
+        CreateSOAPHeader = "<?xml version=""1.0"" encoding=""utf-8""?>" &
                             "<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns:erp=""http://e-arvetekeskus.eu/erp"">" &
                             "<soap:Header></soap:Header><soap:Body>"
-        CreateSOAPHeader = sRet
     End Function
     ''' <summary>
     ''' Returns True only when the server answers with success. Result then holds the response
