@@ -78,8 +78,8 @@ Imports System.Xml
         Dim AbsolutePath As String
         Dim LastDocument As Boolean
         Dim InvoiceXML As String = ""
+        Dim ImpFileName As String
         Dim ImpFullName As String
-        Dim ExpFullName As String
         Dim Identifier As String = ""
         Dim LastTSOptionName As String
         Dim SinceTS As String = ""
@@ -152,8 +152,8 @@ Imports System.Xml
             ' year, hour, minute, second, plus a random 0-99 suffix, so that batches fetched within
             ' the same second usually get distinct names.
             Randomize()
-            ImpFullName = Vb6Format(Now(), "DDMMYYYYHHNNSS") & "_" & Int(Rnd() * 100) & ".xml"
-            ExpFullName = AbsolutePath & ImportPath & "\" & ImpFullName
+            ImpFileName = Vb6Format(Now(), "DDMMYYYYHHNNSS") & "_" & Int(Rnd() * 100) & ".xml"
+            ImpFullName = AbsolutePath & ImportPath & "\" & ImpFileName
             oEakCosts.Since = SinceTS
             If Not oEakCosts.ReceiveCostReports(InvoiceXML) Then
                 mErrText = SStr(str_ErrDataLoad) & vbNewLine & oEakCosts.Result
@@ -164,13 +164,13 @@ Imports System.Xml
                 oEakCosts.Since = SinceTS
             End If
 
-            If Not SaveXML(ExpFullName, InvoiceXML) Then
-                mErrText = SStr(str_ErrCannotCreateFile) & ExpFullName
+            If Not SaveXML(ImpFullName, InvoiceXML) Then
+                mErrText = SStr(str_ErrCannotCreateFile) & ImpFullName
                 GoTo ErrEndOfFunction
             End If
 
-            If Not System.IO.File.Exists(ExpFullName) Then
-                mErrText = SStr(str_ErrCannotCreateFile) & ExpFullName
+            If Not System.IO.File.Exists(ImpFullName) Then
+                mErrText = SStr(str_ErrCannotCreateFile) & ImpFullName
                 GoTo ErrEndOfFunction
             End If
 
@@ -181,7 +181,7 @@ Imports System.Xml
             ParamsValue(EInvoicePlugin.Properties, "SAFType") = ParamsValue(mProperties, "SAFType")
             ParamsValue(EInvoicePlugin.Properties, "EAK") = True
             EInvoicePlugin.Callback = mCallback
-            Call EInvoicePlugin.ImportData(mSAFConnect, ExpFullName)
+            Call EInvoicePlugin.ImportData(mSAFConnect, ImpFullName)
             ' The option is only written when the stamp contains dashes, and only once the batch is
             ' imported, so a batch that could not be saved or imported is fetched again on the
             ' next run. Otherwise the stored value stays, and the next run starts from it again.
@@ -195,9 +195,9 @@ Imports System.Xml
             ' return value of ImportData is not read, and the loop carries on either way.
             If Convert.ToString(ParamsValue(EInvoicePlugin.Properties, "EAKError")) <> "" Then
                 Call WriteLog(Convert.ToString(ParamsValue(EInvoicePlugin.Properties, "EAKError")), False)
-                Call System.IO.File.Move(ExpFullName, AbsolutePath & ImpErrorsPath & "\" & ImpFullName)
+                Call System.IO.File.Move(ImpFullName, AbsolutePath & ImpErrorsPath & "\" & ImpFileName)
             Else
-                Call System.IO.File.Move(ExpFullName, AbsolutePath & ImportedPath & "\" & ImpFullName)
+                Call System.IO.File.Move(ImpFullName, AbsolutePath & ImportedPath & "\" & ImpFileName)
             End If
 
             EInvoicePlugin = Nothing

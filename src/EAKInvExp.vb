@@ -82,7 +82,7 @@ Public Class EAKInvExp
         Dim sPassPhrase As String, bPdf As Boolean, AppDataPath As String
         Dim pdf_string As String, bin As Byte(), pdf_fname As String, pdf_fname_path As String, rs As ISAFObject
         Dim ExportReports As Dictionary(Of String, String) = Nothing, sErr As String = ""
-        Dim safpluginnet As ISAFPluginNET, invExp As ISAFImportExportNET, MsgText As String, irecs As Integer
+        Dim pluginFactory As ISAFPluginNET, invExp As ISAFImportExportNET, MsgText As String, irecs As Integer
         Dim langID As Integer, idgrcompreport As Integer = 0, scr As ScriptProxy.SAFSBEproxy, Log As Boolean, sEAKURL As String, sidentifier As String = ""
         Dim bUseCompanyReports As Boolean = True
         Dim ExportedCount As Integer = 0
@@ -227,8 +227,8 @@ Public Class EAKInvExp
             pdf_fname_path = AppDataPath & ExportPath & "\" & pdf_fname
 
             If xml_string.Length = 0 Then
-                safpluginnet = New SAFEInvoiceImpExpNET.DefaultPlugin()
-                invExp = safpluginnet.CreatePlugin("EInvoiceExp", gSAFLanguage)
+                pluginFactory = New SAFEInvoiceImpExpNET.DefaultPlugin()
+                invExp = pluginFactory.CreatePlugin("EInvoiceExp", gSAFLanguage)
                 ParamsValue(invExp.Properties, "EAK") = True
                 ParamsValue(invExp.Properties, "SBEProxy") = scr
                 If mProperties.Exists("BankAccountID") Then

@@ -99,20 +99,20 @@ Public Class EAKInvImp
 
         Dim bAllReceived As Boolean
 
-        Dim vErr As String
+        Dim vURL As String
         Dim vXMLContent As String = ""
         Dim vLastImportDate As String
         Dim vEAKXMLFormat As String
-        Dim vMask As String
+        Dim vFileName As String
         Dim vIdentifier As String
         Dim vUsername As String
         Dim mSOAP As SOAPInterface
 
         Dim mLastdate As String
         Dim mImport As ISAFImportExportNET
-        Dim pi As ISAFPluginNET
+        Dim pluginFactory As ISAFPluginNET
         Dim tFilename As String
-        Dim plugMask As String
+        Dim vPassPhrase As String
 
         mLastdate = ""
         vIdentifier = ""
@@ -128,8 +128,8 @@ Public Class EAKInvImp
 
         ' Owner options supply the passphrase and URL, and the property bag can override them
         ' below.
-        plugMask = Convert.ToString(mSAFConnect.GetOption(0, "Owner", tType & "Passphrase", ""))
-        vErr = Convert.ToString(mSAFConnect.GetOption(0, "Owner", tType & "Url", ""))
+        vPassPhrase = Convert.ToString(mSAFConnect.GetOption(0, "Owner", tType & "Passphrase", ""))
+        vURL = Convert.ToString(mSAFConnect.GetOption(0, "Owner", tType & "Url", ""))
         vLastImportDate = tType & "LastImportDate"
 
         If mProperties.Exists(tType & "Username") Then
@@ -138,7 +138,7 @@ Public Class EAKInvImp
 
         ' This is checked last, so a Passphrase property wins over the owner option.
         If mProperties.Exists(tType & "Passphrase") Then
-            plugMask = Convert.ToString(mProperties.get_ParamsValue(tType & "Passphrase"))
+            vPassPhrase = Convert.ToString(mProperties.get_ParamsValue(tType & "Passphrase"))
         End If
 
         If mProperties.Exists(tType & "Identifier") Then
@@ -150,12 +150,12 @@ Public Class EAKInvImp
         End If
 
         ' Both the passphrase and the URL are required before any folder or network work starts.
-        If plugMask = "" Then
+        If vPassPhrase = "" Then
             mErrText = SStr(UIStrings.safStrings.str_ErrPassPhraseNotDefined)
             GoTo CHYBA
         End If
 
-        If vErr = "" Then
+        If vURL = "" Then
             mErrText = SStr(UIStrings.safStrings.str_ErrURLNotDefined)
             GoTo CHYBA
         End If
@@ -218,8 +218,8 @@ Public Class EAKInvImp
             End If
 
 
-            mSOAP.AuthPhrase = plugMask
-            mSOAP.URL = vErr
+            mSOAP.AuthPhrase = vPassPhrase
+            mSOAP.URL = vURL
 
             bAllReceived = True
             ' Without a stored timestamp, the first request uses the fixed default shown.
@@ -231,8 +231,8 @@ Public Class EAKInvImp
 
                 ' The name is DDMMYYYYHHNNSS_n.xml with n from 0 to 99, so batches fetched within
                 ' the same second usually get distinct names.
-                vMask = Vb6Format(Now, "DDMMYYYYHHNNSS") & "_" & Int(Rnd() * 100) & ".xml"
-                tFilename = tAppDataPath & Globals.ImportPath & "\" & vMask
+                vFileName = Vb6Format(Now, "DDMMYYYYHHNNSS") & "_" & Int(Rnd() * 100) & ".xml"
+                tFilename = tAppDataPath & Globals.ImportPath & "\" & vFileName
 
 
                 mSOAP.Since = mLastdate
@@ -269,8 +269,8 @@ Public Class EAKInvImp
 
                 ' EAKError and EAKInvoices are read back from this plug-in after ImportData
                 ' returns.
-                pi = New Mellaria.SAF.SAFEInvoiceImpExpNET.DefaultPlugin
-                mImport = pi.CreatePlugin("EInvoiceImp", gSAFLanguage)
+                pluginFactory = New Mellaria.SAF.SAFEInvoiceImpExpNET.DefaultPlugin
+                mImport = pluginFactory.CreatePlugin("EInvoiceImp", gSAFLanguage)
                 mImport.Properties.set_ParamsValue("SAFType", mProperties.get_ParamsValue("SAFType"))
                 mImport.Properties.set_ParamsValue("EAK", True)
 
@@ -292,9 +292,9 @@ Public Class EAKInvImp
                 ' ImportedPath, keeping its name either way. A failed Move jumps to CHYBA.
                 If Convert.ToString(mImport.Properties.get_ParamsValue("EAKError")) <> "" Then
                     WriteLog(Convert.ToString(mImport.Properties.get_ParamsValue("EAKError")), False)
-                    System.IO.File.Move(tFilename, tAppDataPath & Globals.ImpErrorsPath & "\" & vMask)
+                    System.IO.File.Move(tFilename, tAppDataPath & Globals.ImpErrorsPath & "\" & vFileName)
                 Else
-                    System.IO.File.Move(tFilename, tAppDataPath & Globals.ImportedPath & "\" & vMask)
+                    System.IO.File.Move(tFilename, tAppDataPath & Globals.ImportedPath & "\" & vFileName)
                 End If
                 ' Invoices the importer registered are confirmed to the operator even when
                 ' EAKError was set. A False result stops the loop with the operator's reason.
@@ -307,7 +307,7 @@ Public Class EAKInvImp
                 End If
 
                 mImport = Nothing
-                pi = Nothing
+                pluginFactory = Nothing
                 lclDocs = Nothing
 
                 ' LastDocument False means more invoices remain, so the next pass requests from
@@ -337,7 +337,7 @@ CHYBA:
 
         If mErrText <> "" Then
             mImport = Nothing
-            pi = Nothing
+            pluginFactory = Nothing
             lclDocs = Nothing
         End If
 

@@ -96,14 +96,14 @@ Public Class EAKRegExp
         Dim I As Integer
         Dim mAppDataFolder As String
         Dim FirstRun As Integer
-        Dim EAKID As String
+        Dim RegisterXML As String
         Dim IdentString As String
         Dim objErrInfo As String
         Dim SAFExpConv As ISAFImportExportNET
         Dim EAKFileName As String
         Dim RegisterFileName As String
         Dim mPassPhrase As String
-        Dim RegExpPlugin As ISAFPluginNET
+        Dim pluginFactory As ISAFPluginNET
         Dim curType As String
         Dim ExpString As String
         Dim soapSend As SOAPInterface
@@ -233,8 +233,8 @@ Public Class EAKRegExp
             EAKFileName = curType & "_" & Vb6Format(Now(), "DDMMYYYYHHNNSS") & "_" & Int(Rnd() * 100) & ".xml"
             RegisterFileName = mAppDataFolder & ExportPath & "\" & EAKFileName
 
-            RegExpPlugin = New SAFEInvoiceImpExpNET.DefaultPlugin
-            SAFExpConv = RegExpPlugin.CreatePlugin("RegisterExp", gSAFLanguage)
+            pluginFactory = New SAFEInvoiceImpExpNET.DefaultPlugin
+            SAFExpConv = pluginFactory.CreatePlugin("RegisterExp", gSAFLanguage)
             ParamsValue(SAFExpConv.Properties, "EAK") = True
             ParamsValue(SAFExpConv.Properties, "Operator") = tType
             SAFExpConv.Callback = mCallback
@@ -257,9 +257,9 @@ Public Class EAKRegExp
                 GoTo Cont
             End If
 
-            ' An empty ID means the file could not be loaded, and it stays in the export folder.
-            EAKID = LoadXML(RegisterFileName, tType)
-            If EAKID = "" Then
+            ' An empty RegisterXML means the file could not be loaded, and it stays in the export folder.
+            RegisterXML = LoadXML(RegisterFileName, tType)
+            If RegisterXML = "" Then
                 mErrText = mErrText & vbCrLf & SStr(safStrings.str_ErrLoadingXML) & RegisterFileName
                 bCont = False
                 GoTo Cont
@@ -274,7 +274,7 @@ Public Class EAKRegExp
             soapSend.URL = mURL
             ' FirstRun is raised at Cont for every batch, failed ones too, so only the very first
             ' batch is sent with this flag True.
-            If Not soapSend.SendRegisters(EAKID, curType, FirstRun = 1) Then
+            If Not soapSend.SendRegisters(RegisterXML, curType, FirstRun = 1) Then
                 mErrText = mErrText & vbCrLf & SStr(safStrings.str_ErrSOAPRSendFailed) & vbCrLf & soapSend.Result
                 File.Move(RegisterFileName, mAppDataFolder & ExpErrorsPath & "\" & EAKFileName)
             Else

@@ -138,13 +138,13 @@ Public Class EAKSaleInvImp
     Dim sSID As String = ""
     Dim sUID As String
     Dim sNewDateOptionName As String
-    Dim sLastRead As String
+    Dim sBatchName As String
     Dim sXMLExt As String
-    Dim sEAKFolder As String
+    Dim sBatchPath As String
     Dim sSAFFolder As String
 
 
-    Dim sFileName As String
+    Dim sAppDataPath As String
     Dim sLogFileName As String
 
     On Error GoTo E
@@ -155,8 +155,8 @@ Public Class EAKSaleInvImp
 
     mSAFConnect = SAFConnect
 
-    Dim oDAF As ISAFImportExportNET
-    Dim daf As ISAFPluginNET
+    Dim invImp As ISAFImportExportNET
+    Dim pluginFactory As ISAFPluginNET
 
     sPassPhrase = mSAFConnect.GetOption(ownerCurrent, _
                               "Owner", tType & "Passphrase", "", False)
@@ -191,58 +191,58 @@ Public Class EAKSaleInvImp
       GoTo E
     End If
 
-      sFileName = GetAppDataFolder()
-      If Not Directory.Exists(sFileName) Then
+      sAppDataPath = GetAppDataFolder()
+      If Not Directory.Exists(sAppDataPath) Then
          mErrText = SStr(safStrings.str_AppDataNotExist)
          GoTo E
       End If
       ' A trailing backslash is needed because the folder names below are appended directly.
-      If Right(sFileName, 1) <> "\" Then
-         sFileName = sFileName & "\"
+      If Right(sAppDataPath, 1) <> "\" Then
+         sAppDataPath = sAppDataPath & "\"
       End If
-      If Not Directory.Exists(sFileName & "Mellaria") Then
-         Directory.CreateDirectory(sFileName & "Mellaria")
+      If Not Directory.Exists(sAppDataPath & "Mellaria") Then
+         Directory.CreateDirectory(sAppDataPath & "Mellaria")
       End If
-      If Not Directory.Exists(sFileName & "Mellaria\SAF") Then
-         Directory.CreateDirectory(sFileName & "Mellaria\SAF")
+      If Not Directory.Exists(sAppDataPath & "Mellaria\SAF") Then
+         Directory.CreateDirectory(sAppDataPath & "Mellaria\SAF")
       End If
 
         ' Each type (EAK or Envoice) keeps its own folder tree under Mellaria\SAF.
         RootPath = "Mellaria\SAF\" & tType
-        If Not Directory.Exists(sFileName & RootPath) Then
-            Directory.CreateDirectory(sFileName & RootPath)
+        If Not Directory.Exists(sAppDataPath & RootPath) Then
+            Directory.CreateDirectory(sAppDataPath & RootPath)
         End If
         InitPaths()
 
 
-      If Not Directory.Exists(sFileName & ExpErrorsPath) Then
-         Directory.CreateDirectory(sFileName & ExpErrorsPath)
+      If Not Directory.Exists(sAppDataPath & ExpErrorsPath) Then
+         Directory.CreateDirectory(sAppDataPath & ExpErrorsPath)
       End If
 
-      If Not Directory.Exists(sFileName & ImpErrorsPath) Then
-         Directory.CreateDirectory(sFileName & ImpErrorsPath)
+      If Not Directory.Exists(sAppDataPath & ImpErrorsPath) Then
+         Directory.CreateDirectory(sAppDataPath & ImpErrorsPath)
       End If
 
 
-      If Not Directory.Exists(sFileName & ExportPath) Then
-         Directory.CreateDirectory(sFileName & ExportPath)
+      If Not Directory.Exists(sAppDataPath & ExportPath) Then
+         Directory.CreateDirectory(sAppDataPath & ExportPath)
       End If
 
-      If Not Directory.Exists(sFileName & ImportPath) Then
-         Directory.CreateDirectory(sFileName & ImportPath)
+      If Not Directory.Exists(sAppDataPath & ImportPath) Then
+         Directory.CreateDirectory(sAppDataPath & ImportPath)
       End If
 
-      If Not Directory.Exists(sFileName & ImportedPath) Then
-         Directory.CreateDirectory(sFileName & ImportedPath)
+      If Not Directory.Exists(sAppDataPath & ImportedPath) Then
+         Directory.CreateDirectory(sAppDataPath & ImportedPath)
       End If
 
-      If Not Directory.Exists(sFileName & SentPath) Then
-         Directory.CreateDirectory(sFileName & SentPath)
+      If Not Directory.Exists(sAppDataPath & SentPath) Then
+         Directory.CreateDirectory(sAppDataPath & SentPath)
       End If
 
 
         ' The identifier is part of the log name, so each identifier writes its own log.
-        mLogFileName = sFileName & "Mellaria\SAF\" & tType & "\" & tType & "Receive" & sSID & ".log"
+        mLogFileName = sAppDataPath & "Mellaria\SAF\" & tType & "\" & tType & "Receive" & sSID & ".log"
 
 
         If bEnvoice Then
@@ -268,9 +268,9 @@ Public Class EAKSaleInvImp
       Randomize()
       ' The name is the current time to the second plus a random 0-99 suffix. This lets batches
       ' fetched within the same second usually get distinct file names.
-      sLastRead = VB6Helper.Vb6Format(Now, "DDMMYYYYHHNNSS") & "_" & CStr(Int(Rnd() * 100)) & ".xml"
+      sBatchName = VB6Helper.Vb6Format(Now, "DDMMYYYYHHNNSS") & "_" & CStr(Int(Rnd() * 100)) & ".xml"
 
-      sEAKFolder = sFileName & ImportPath & "\" & sLastRead
+      sBatchPath = sAppDataPath & ImportPath & "\" & sBatchName
       invoke.Since = sLastDate
 
       If Not invoke.ReceiveSaleInvoices(eRecsText, EAKFormat) Then
@@ -284,30 +284,30 @@ Public Class EAKSaleInvImp
 
         invoke.Since = sLastDate
 
-        If Not SaveXML(sEAKFolder, eRecsText) Then
-            mErrText = SStr(safStrings.str_ErrCannotCreateFile) & sEAKFolder
+        If Not SaveXML(sBatchPath, eRecsText) Then
+            mErrText = SStr(safStrings.str_ErrCannotCreateFile) & sBatchPath
             GoTo E
         End If
 
         ' A file that is missing after a reported save is treated the same as a failed save.
-        If Not File.Exists(sEAKFolder) Then
-            mErrText = SStr(safStrings.str_ErrCannotCreateFile) & sEAKFolder
+        If Not File.Exists(sBatchPath) Then
+            mErrText = SStr(safStrings.str_ErrCannotCreateFile) & sBatchPath
             GoTo E
         End If
 
         ' A fresh importer is created for every batch and released after it.
-        daf = New SAFEInvoiceImpExpNET.DefaultPlugin()
-        oDAF = daf.CreatePlugin("EInvoiceImp", gSAFLanguage)
-        SAFServFunctions.ParamsValue(oDAF.Properties, "SAFType") = SAFServFunctions.ParamsValue(mProperties, "SAFType")
-        SAFServFunctions.ParamsValue(oDAF.Properties, "EAK") = True
+        pluginFactory = New SAFEInvoiceImpExpNET.DefaultPlugin()
+        invImp = pluginFactory.CreatePlugin("EInvoiceImp", gSAFLanguage)
+        SAFServFunctions.ParamsValue(invImp.Properties, "SAFType") = SAFServFunctions.ParamsValue(mProperties, "SAFType")
+        SAFServFunctions.ParamsValue(invImp.Properties, "EAK") = True
         If bEnvoice Then
             ' The importer is told which operator produced the XML.
-            SAFServFunctions.ParamsValue(oDAF.Properties, "Operator") = "Envoice"
+            SAFServFunctions.ParamsValue(invImp.Properties, "Operator") = "Envoice"
         Else
-            SAFServFunctions.ParamsValue(oDAF.Properties, "Operator") = "EAK"
+            SAFServFunctions.ParamsValue(invImp.Properties, "Operator") = "EAK"
         End If
-        oDAF.Callback = mCallback
-        oDAF.ImportData(mSAFConnect, sEAKFolder)
+        invImp.Callback = mCallback
+        invImp.ImportData(mSAFConnect, sBatchPath)
 
         ' LastTS is saved only when it holds dashes, and only once the batch is imported, so a
         ' batch that could not be saved or imported is fetched again on the next run. The pattern
@@ -320,14 +320,14 @@ Public Class EAKSaleInvImp
 
         ' A non-empty EAKError from the importer files the batch under import errors. Either way
         ' the file leaves the import folder.
-        If CStr(SAFServFunctions.ParamsValue(oDAF.Properties, "EAKError")) <> "" Then
-            WriteLog(SAFServFunctions.ParamsValue(oDAF.Properties, "EAKError"), False)
-            Move(sEAKFolder, sFileName & ImpErrorsPath & "\" & sLastRead)
+        If CStr(SAFServFunctions.ParamsValue(invImp.Properties, "EAKError")) <> "" Then
+            WriteLog(SAFServFunctions.ParamsValue(invImp.Properties, "EAKError"), False)
+            Move(sBatchPath, sAppDataPath & ImpErrorsPath & "\" & sBatchName)
         Else
-            Move(sEAKFolder, sFileName & ImportedPath & "\" & sLastRead)
+            Move(sBatchPath, sAppDataPath & ImportedPath & "\" & sBatchName)
         End If
-        oDAF = Nothing
-        daf = Nothing
+        invImp = Nothing
+        pluginFactory = Nothing
         ' The loop keeps fetching batches until the operator reports the last document. Each batch
         ' starts from the timestamp returned by the one before it.
         If Not LastDocument = True Then
@@ -350,8 +350,8 @@ E:
 On Error Resume Next
     invoke = Nothing
     If mErrText <> "" Then
-      oDAF = Nothing
-      daf = Nothing
+      invImp = Nothing
+      pluginFactory = Nothing
 
     End If
     If mErrText = "" Then

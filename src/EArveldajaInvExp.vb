@@ -85,13 +85,13 @@ Public Class EArveldajaInvExp
         Dim idx As Integer
         Dim RecCount As Integer
         Dim uError As Boolean
-        Dim API_ApplicationStr As String = ""
+        Dim contractOption As String = ""
 
         Dim xmlString As String = ""
         Dim pluginFactory As SAFPluginNET.ISAFPluginNET
-        Dim importerPlugin As SAFPluginNET.ISAFImportExportNET
+        Dim exporterPlugin As SAFPluginNET.ISAFImportExportNET
         Dim mIdsList As String = ""
-        Dim eakProxy As EArveldajaProxy = Nothing
+        Dim eaProxy As EArveldajaProxy = Nothing
         Dim AppPath As String
         Dim errDescription As String
 
@@ -111,7 +111,7 @@ Public Class EArveldajaInvExp
         Dim pdfname As String
         Dim xmlPath As String
         Dim pdfPath As String
-        Dim toPK As String = ""
+        Dim identifier As String = ""
         Dim SendStatus As String = ""
         Dim channelID As String
         Dim SQL As String
@@ -171,7 +171,7 @@ Public Class EArveldajaInvExp
         safObjEx = mSAFConnect.Parent.InitObject("select * from grcompany where id=" & ownerId, "", "", "", SAFTypeLibNET.SAFRecordSetType.safForwardOnly)
 
         clientState = ContractStateEnum.Missing
-        ReadEArveldajaOption(mSAFConnect, API_ApplicationStr, clientState, OwnerRegNo, lastChangeDate)
+        ReadEArveldajaOption(mSAFConnect, contractOption, clientState, OwnerRegNo, lastChangeDate)
         If clientState <> ContractStateEnum.Created Then
             mErrText = SStr(safStrings.str_eaNoContract)
             GoTo XExit
@@ -200,7 +200,7 @@ Public Class EArveldajaInvExp
         If Not Directory.Exists(AppPath & ImportPath) Then Directory.CreateDirectory(AppPath & ImportPath)
         If Not Directory.Exists(AppPath & ImportedPath) Then Directory.CreateDirectory(AppPath & ImportedPath)
         If Not Directory.Exists(AppPath & SentPath) Then Directory.CreateDirectory(AppPath & SentPath)
-        mLogFileName = AppPath & "Mellaria\SAF\" & tType & "\" & tType & "Send" & toPK & ".log"
+        mLogFileName = AppPath & "Mellaria\SAF\" & tType & "\" & tType & "Send" & identifier & ".log"
 
         mSAFObj.FirstRec()
         While Not mSAFObj.EOF
@@ -241,20 +241,20 @@ Public Class EArveldajaInvExp
             partnerName = Convert.ToString(safObjEx.Field("Name"))
             If partnerName = "" Then partnerName = Convert.ToString(safObjEx.Field("Code"))
 
-            Dim bankCode As String = ""
+            Dim providerCode As String = ""
             Select Case channelID
                 Case "pEAB"
-                    bankCode = "Omniva"
+                    providerCode = "Omniva"
                 Case "eEAb"
-                    bankCode = "OpusCapita"
+                    providerCode = "OpusCapita"
                 Case "rEAb"
-                    bankCode = "RIK"
+                    providerCode = "RIK"
                 Case "tEAb"
-                    bankCode = "10584597"
+                    providerCode = "10584597"
                 Case "48EAb"
-                    bankCode = "Amphora"
+                    providerCode = "Amphora"
                 Case Else
-                    bankCode = ""
+                    providerCode = ""
             End Select
 
             If partnerCode = "" Then
@@ -265,7 +265,7 @@ Public Class EArveldajaInvExp
                 GoTo NextISAFObject
             End If
 
-            If bankCode = "" Then
+            If providerCode = "" Then
                 'No Channel id for selected partner
                 ErrText = partnerName & ": " & SStr(safStrings.str_eaWrongProviderCode, channelID)
                 mErrText = mErrText & vbCrLf & ErrText
@@ -285,18 +285,18 @@ Public Class EArveldajaInvExp
                 'Create plugin by yourself.
                 'This method is preferred, because it is possible to pass initialized proxy object to it
                 pluginFactory = New SAFEInvoiceImpExpNET.DefaultPlugin()
-                importerPlugin = pluginFactory.CreatePlugin("EInvoiceExp", UIStrings.gSAFLanguage)
-                ParamsValue(importerPlugin.Properties, "EAK") = True
-                ParamsValue(importerPlugin.Properties, "SBEProxy") = SBEProxy
-                ParamsValue(importerPlugin.Properties, "InvoiceIDPrefix") = SAFType & "_" & OwnerRegNo & "_" & docNo & "_"
+                exporterPlugin = pluginFactory.CreatePlugin("EInvoiceExp", UIStrings.gSAFLanguage)
+                ParamsValue(exporterPlugin.Properties, "EAK") = True
+                ParamsValue(exporterPlugin.Properties, "SBEProxy") = SBEProxy
+                ParamsValue(exporterPlugin.Properties, "InvoiceIDPrefix") = SAFType & "_" & OwnerRegNo & "_" & docNo & "_"
                 If mProperties.Exists("BankAccountID") Then
-                    ParamsValue(importerPlugin.Properties, "BankAccountID") = CInt(ParamsValue(mProperties, "BankAccountID"))
+                    ParamsValue(exporterPlugin.Properties, "BankAccountID") = CInt(ParamsValue(mProperties, "BankAccountID"))
                 End If
-                importerPlugin.Callback = mCallback
-                importerPlugin.ExportData(SAFObject, recFilter, xmlPath)
+                exporterPlugin.Callback = mCallback
+                exporterPlugin.ExportData(SAFObject, recFilter, xmlPath)
 
-                If Convert.ToString(ParamsValue(importerPlugin.Properties, "EAKError")) <> "" Then
-                    ErrText = partnerName & ": " & Convert.ToString(ParamsValue(importerPlugin.Properties, "EAKError"))
+                If Convert.ToString(ParamsValue(exporterPlugin.Properties, "EAKError")) <> "" Then
+                    ErrText = partnerName & ": " & Convert.ToString(ParamsValue(exporterPlugin.Properties, "EAKError"))
                     mErrText = mErrText & vbCrLf & ErrText
                     If File.Exists(xmlPath) Then
                         'Move xml file into export error directory
@@ -372,15 +372,15 @@ Public Class EArveldajaInvExp
             'Read xml content
             xmlContent = File2Bin(xmlPath)
 
-            If eakProxy Is Nothing Then
-                eakProxy = New EArveldajaProxy
-                eakProxy.Init("", "", Nothing, Nothing)
+            If eaProxy Is Nothing Then
+                eaProxy = New EArveldajaProxy
+                eaProxy.Init("", "", Nothing, Nothing)
             End If
 
             'Send invoice as SOAP
-            XMLok = eakProxy.ForwardInvoice(Convert.ToBase64String(xmlContent), _
+            XMLok = eaProxy.ForwardInvoice(Convert.ToBase64String(xmlContent), _
                                             Convert.ToBase64String(pdfContent), _
-                                            bankCode, _
+                                            providerCode, _
                                             OwnerRegNo, _
                                             OwnerName, _
                                             partnerCode, _
@@ -388,8 +388,8 @@ Public Class EArveldajaInvExp
                                             SAFType & "_" & OwnerRegNo & "_" & docNo & "_" & realInvoiceId, _
                                             SendStatus)
 
-            If XMLok AndAlso eakProxy.LastError = "" AndAlso eakProxy.Status = "OK" Then
-                ErrText = eakProxy.Status & ": " & eakProxy.Message
+            If XMLok AndAlso eaProxy.LastError = "" AndAlso eaProxy.Status = "OK" Then
+                ErrText = eaProxy.Status & ": " & eaProxy.Message
                 If File.Exists(xmlPath) Then
                     File.Move(xmlPath, AppPath & SentPath & "\" & xmlname)
                 End If
@@ -400,8 +400,8 @@ Public Class EArveldajaInvExp
                 End If
             Else
                 XMLok = False
-                ErrText = partnerName & ": " & If(eakProxy.LastError <> "", eakProxy.LastError & vbCrLf, "") &
-                    eakProxy.Status & " - " & eakProxy.Message
+                ErrText = partnerName & ": " & If(eaProxy.LastError <> "", eaProxy.LastError & vbCrLf, "") &
+                    eaProxy.Status & " - " & eaProxy.Message
                 mErrText = mErrText & vbCrLf & ErrText
                 If File.Exists(xmlPath) Then
                     File.Move(xmlPath, AppPath & ExpErrorsPath & "\" & xmlname)
@@ -468,7 +468,7 @@ XExit:
         errDescription = Err.Description
         On Error Resume Next
         mSAFObj = Nothing
-        eakProxy = Nothing
+        eaProxy = Nothing
 
         If mErrText = "" And errDescription = "" Then
             If Not mCallback Is Nothing Then

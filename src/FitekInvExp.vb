@@ -89,7 +89,7 @@ Public Class FitekInvExp
     Private Function ISAFImportExportNET_ExportData(SAFObject As ISAFObject, Selection As Object, FileName As String) As Object Implements Mellaria.SAF.SAFPluginNET.ISAFImportExportNET.ExportData
         Dim rsObjSQL As String 'Sisendandmete kogumise SQL lause
         Dim XMLString As String
-        Dim myBalanceRp As String
+        Dim ErrDescription As String
         Dim ExportedOK As Boolean
         Dim ExportedCount As Integer
         Dim ProcessedCount As Integer
@@ -106,8 +106,8 @@ Public Class FitekInvExp
         Dim tFN As String
         Dim SelectedReportID As Integer
 
-        Dim lib_f As ISAFPluginNET
-        Dim hdr_f As ISAFImportExportNET
+        Dim pluginFactory As ISAFPluginNET
+        Dim invExp As ISAFImportExportNET
         Dim tRegNo As String
         Dim tFitekUsername As String
         Dim tFitekPassword As String
@@ -310,22 +310,22 @@ Public Class FitekInvExp
             'Create Filename which to export
             '************************
             If XMLString.Length = 0 Then
-                lib_f = New SAFEInvoiceImpExpNET.DefaultPlugin
-                hdr_f = lib_f.CreatePlugin("EInvoiceExp", gSAFLanguage)
+                pluginFactory = New SAFEInvoiceImpExpNET.DefaultPlugin
+                invExp = pluginFactory.CreatePlugin("EInvoiceExp", gSAFLanguage)
 
-                ParamsValue(hdr_f.Properties, "EAK") = True
-                ParamsValue(hdr_f.Properties, "SBEProxy") = SBEProxy
+                ParamsValue(invExp.Properties, "EAK") = True
+                ParamsValue(invExp.Properties, "SBEProxy") = SBEProxy
                 If mProperties.Exists("BankAccountID") Then
-                    ParamsValue(hdr_f.Properties, "BankAccountID") = CInt(ParamsValue(mProperties, "BankAccountID"))
+                    ParamsValue(invExp.Properties, "BankAccountID") = CInt(ParamsValue(mProperties, "BankAccountID"))
                 End If
-                hdr_f.Callback = mCallback
+                invExp.Callback = mCallback
 
-                Call hdr_f.ExportData(SAFObject, QueryDocNo, tFN)
+                Call invExp.ExportData(SAFObject, QueryDocNo, tFN)
 
                 ' A non-empty EAKError from the export plugin fails the batch. Any partial XML is
                 ' moved to the export errors folder.
-                If Convert.ToString(ParamsValue(hdr_f.Properties, "EAKError")) <> "" Then
-                    ErrText = ErrText & vbCrLf & Convert.ToString(ParamsValue(hdr_f.Properties, "EAKError"))
+                If Convert.ToString(ParamsValue(invExp.Properties, "EAKError")) <> "" Then
+                    ErrText = ErrText & vbCrLf & Convert.ToString(ParamsValue(invExp.Properties, "EAKError"))
                     If File.Exists(tFN) Then
                         Call File.Move(tFN, fnp & ExpErrorsPath & "\" & fn)
                     End If
@@ -536,13 +536,13 @@ HError:
         ParamsValue(mProperties, "ExportedCount") = ExportedCount
 
         ' Err.Description is captured before On Error Resume Next resets the Err object.
-        myBalanceRp = Err.Description
+        ErrDescription = Err.Description
         On Error Resume Next
 
         mSAFObj = Nothing
         tProxy = Nothing
 
-        If mErrText = "" And myBalanceRp = "" Then
+        If mErrText = "" And ErrDescription = "" Then
             If Not mCallback Is Nothing Then
                 Call mCallback.Notify(124, enuSAFNotifies.saDataRowsProcessed)
                 If Not bAutoExport Then Call mCallback.MsgBox(124, SStr(str_ExportOK), SAFMsgBoxStyle.saInformation)
@@ -558,8 +558,8 @@ HError:
 
             If Not mCallback Is Nothing Then
                 Call mCallback.Notify(124, enuSAFNotifies.saDataRowsProcessed, " ")
-                Call mCallback.MsgBox(124, mErrText & vbCrLf & myBalanceRp, SAFMsgBoxStyle.saCritical)
-                WriteLog(mErrText & If(myBalanceRp <> "", vbCrLf & myBalanceRp, ""))
+                Call mCallback.MsgBox(124, mErrText & vbCrLf & ErrDescription, SAFMsgBoxStyle.saCritical)
+                WriteLog(mErrText & If(ErrDescription <> "", vbCrLf & ErrDescription, ""))
             End If
         End If
 

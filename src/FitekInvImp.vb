@@ -95,14 +95,14 @@ Public Class FitekInvImp
         Dim mIdentifier As String = ""
         Dim mEAKInvoices As Dictionary(Of String, String)
         Dim mImpFileName As String
-        Dim mImpLVL As ISAFImportExportNET
+        Dim mImport As ISAFImportExportNET
         Dim CompanyRegNo As String = ""
         Dim DefPlugin As ISAFPluginNET
         Dim xmlFormat As String
         Dim xmlFilename As String
         Dim MsgReplace As Boolean
 
-        Dim osi As ISAFObject
+        Dim rsOwner As ISAFObject
         Dim iEInvoiceCount As Integer
         Dim fitekProxy As clsProxy
         Dim aInvoices As String
@@ -197,9 +197,9 @@ Public Class FitekInvImp
         Globals.mLogFileName = tdir & "Mellaria\SAF\" & tType & "\" & tType & "Receive" & mIdentifier & ".log"
 
         ' If the owner has no company row, an empty registration number is passed to the proxy.
-        osi = mSAFConnect.Parent.InitObject("select regno from grcompany where id=(select dbo.getOption(0,'owner','grcompany',''))", "", "", "", SAFRecordSetType.safRSTDefault)
-        If (Not osi.EOF) Then
-            CompanyRegNo = Convert.ToString(osi.Field("regno"))
+        rsOwner = mSAFConnect.Parent.InitObject("select regno from grcompany where id=(select dbo.getOption(0,'owner','grcompany',''))", "", "", "", SAFRecordSetType.safRSTDefault)
+        If (Not rsOwner.EOF) Then
+            CompanyRegNo = Convert.ToString(rsOwner.Field("regno"))
         End If
         fitekProxy = New clsProxy
         fitekProxy.Init(sUser, mPassPhrase, sURL, CompanyRegNo)
@@ -248,33 +248,33 @@ Public Class FitekInvImp
             End If
 
             DefPlugin = New SAFEInvoiceImpExpNET.DefaultPlugin
-            mImpLVL = DefPlugin.CreatePlugin("EInvoiceImp", gSAFLanguage)
+            mImport = DefPlugin.CreatePlugin("EInvoiceImp", gSAFLanguage)
 
-            ParamsValue(mImpLVL.Properties, "SAFType") = ParamsValue(mProperties, "SAFType")
-            ParamsValue(mImpLVL.Properties, "EAK") = True
-            ParamsValue(mImpLVL.Properties, "KI") = True
+            ParamsValue(mImport.Properties, "SAFType") = ParamsValue(mProperties, "SAFType")
+            ParamsValue(mImport.Properties, "EAK") = True
+            ParamsValue(mImport.Properties, "KI") = True
 
-            ParamsValue(mImpLVL.Properties, "Operator") = "Fitek"
-            mImpLVL.Callback = mCallback
-            mImpLVL.ImportData(mSAFConnect, mImpFileName)
+            ParamsValue(mImport.Properties, "Operator") = "Fitek"
+            mImport.Callback = mCallback
+            mImport.ImportData(mSAFConnect, mImpFileName)
             ' A non-empty EAKError sends the file to the import-errors folder. File.Move throws if
             ' the target name already exists, which lands in the handler.
-            If ((Convert.ToString(ParamsValue(mImpLVL.Properties, "EAKError"))) <> "") Then
-                WriteLog(Convert.ToString(ParamsValue(mImpLVL.Properties, "EAKError")), False)
+            If ((Convert.ToString(ParamsValue(mImport.Properties, "EAKError"))) <> "") Then
+                WriteLog(Convert.ToString(ParamsValue(mImport.Properties, "EAKError")), False)
                 System.IO.File.Move(mImpFileName, tdir & Globals.ImpErrorsPath & "\" & xmlFilename)
             Else
                 System.IO.File.Move(mImpFileName, tdir & Globals.ImportedPath & "\" & xmlFilename)
             End If
             ' Ids are reported even when EAKError was set, for whatever invoices the importer
             ' listed. A failed report stops the loop with the operator's reason.
-            If mImpLVL.Properties.Exists("EAKInvoices") Then
-                mEAKInvoices = ParamsValue(mImpLVL.Properties, "EAKInvoices")
+            If mImport.Properties.Exists("EAKInvoices") Then
+                mEAKInvoices = ParamsValue(mImport.Properties, "EAKInvoices")
                 If (fitekProxy.SendExternalIdsDict(mEAKInvoices) Is Nothing) Then
                     mErrText = SStr(UIStrings.safStrings.str_ErrDataLoad) & vbNewLine & fitekProxy.LastError
                     GoTo Err_Renamed
                 End If
             End If
-            mImpLVL = Nothing
+            mImport = Nothing
             DefPlugin = Nothing
             mEAKInvoices = Nothing
         End While
@@ -291,7 +291,7 @@ Err_Renamed:
         On Error Resume Next
         fitekProxy = Nothing
         If (mErrText <> "") Then
-            mImpLVL = Nothing
+            mImport = Nothing
             DefPlugin = Nothing
             mEAKInvoices = Nothing
         End If

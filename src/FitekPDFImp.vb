@@ -81,7 +81,7 @@ Imports Mellaria.SAF.SAFFitekProxy
     ''' </summary>
     Private Function ISAFImportExportNET_ImportData(ByVal SAFConnect As ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
         Dim Result As String = ""
-        Dim sInputFile As String = ""
+        Dim sOutputFile As String = ""
         Dim mPass As String
         Dim mProxy As clsProxy
         Dim mUrl As String
@@ -142,11 +142,11 @@ Imports Mellaria.SAF.SAFFitekProxy
 
             mProxy.Init(mOwner, mPass, mUrl, mOwner)
 
-            sInputFile = mProperties.ParamsValue("Filename")
+            sOutputFile = mProperties.ParamsValue("Filename")
             mInvoiceID = mProperties.ParamsValue("InvoiceId")
             ' Leaves mErrText at the generic PDF error set at the start, so a missing file name or
             ' invoice id is reported with that message.
-            If sInputFile = "" OrElse mInvoiceID = "" Then
+            If sOutputFile = "" OrElse mInvoiceID = "" Then
 
                 GoTo L11
             End If
@@ -160,12 +160,12 @@ Imports Mellaria.SAF.SAFFitekProxy
                 GoTo L11
             End If
             ' Fails when the response is not XML or holds no pdf attachment.
-            If Not SavePDF(sInputFile, Result, mAttachmentTypeId) Then
-                mErrText = SStr(safStrings.str_ErrCannotCreateFile) & sInputFile
+            If Not SavePDF(sOutputFile, Result, mAttachmentTypeId) Then
+                mErrText = SStr(safStrings.str_ErrCannotCreateFile) & sOutputFile
                 GoTo L11
             End If
-            If Not System.IO.File.Exists(sInputFile) Then
-                mErrText = SStr(safStrings.str_ErrCannotCreateFile) & sInputFile
+            If Not System.IO.File.Exists(sOutputFile) Then
+                mErrText = SStr(safStrings.str_ErrCannotCreateFile) & sOutputFile
                 GoTo L11
             End If
             ISAFImportExportNET_ImportData = True
